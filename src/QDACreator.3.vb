@@ -16,25 +16,25 @@ Partial Public Class QDACreator
         Dim rHold As New CodeSystemObjStruct
         rHold.CodeSystem = "2.16.840.1.113883.5.1063"
         Select Case eValue
-            Case ObservationPopulationInclusion.DENOM
+            Case ObservationPopulationInclusion.Denominator
                 rHold.Code = "DENOM"
                 rHold.DisplayName = "Denominator"
-            Case ObservationPopulationInclusion.DENEXCEP
+            Case ObservationPopulationInclusion.DenominatorExceptions
                 rHold.Code = "DENEXCEP"
                 rHold.DisplayName = "Denominator Exceptions"
-            Case ObservationPopulationInclusion.DENEX
+            Case ObservationPopulationInclusion.DenominatorExclusions
                 rHold.Code = "DENEX"
                 rHold.DisplayName = "Denominator Exclusions"
-            Case ObservationPopulationInclusion.IPP
+            Case ObservationPopulationInclusion.InitialPatientPopulation
                 rHold.Code = "IPP"
                 rHold.DisplayName = "Initial Patient Population"
-            Case ObservationPopulationInclusion.MSRPOPL
+            Case ObservationPopulationInclusion.MeasurePopulation
                 rHold.Code = "MSRPOPL"
                 rHold.DisplayName = "Measure Population"
-            Case ObservationPopulationInclusion.NUMER
+            Case ObservationPopulationInclusion.Numerator
                 rHold.Code = "NUMER"
                 rHold.DisplayName = "Numerator"
-            Case ObservationPopulationInclusion.NUMEX
+            Case ObservationPopulationInclusion.NumeratorExclusions
                 rHold.Code = "NUMEX"
                 rHold.DisplayName = "Numerator Exclusions"
         End Select
@@ -550,10 +550,10 @@ Partial Public Class QDACreator
 
         'Item low
         servicesEventsIvl.ItemsElementName = New ItemsChoiceType2(1) {}
-        servicesEventsIvl.ItemsElementName(0) = ItemsChoiceType2.low
+        servicesEventsIvl.ItemsElementName(0) = ItemsChoiceType2.IVXB_low
 
         'Item high
-        servicesEventsIvl.ItemsElementName(1) = ItemsChoiceType2.high
+        servicesEventsIvl.ItemsElementName(1) = ItemsChoiceType2.IVXB_high
 
         doc.documentationOf(0).serviceEvent.effectiveTime = servicesEventsIvl
 

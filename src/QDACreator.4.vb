@@ -461,10 +461,10 @@ Partial Public Class QDACreator
             sqldr = dbHelper.ExecuteReader(gDBConnection1, CommandType.Text, strSQL)
 
             While sqldr.Read
-                ' Every row is read and the last one wins. Because "\compressed\" is always
+                ' Every row is read and the last one wins. Because the compressed folder is always
                 ' appended, folderpath stays "" only when mu_setup returns no rows at all. Only
                 ' that case reaches the setup message below.
-                folderpath = sNullToEmpty(sqldr.Item("ccr_path")) & "\compressed\"
+                folderpath = System.IO.Path.Combine(sNullToEmpty(sqldr.Item("ccr_path")), "compressed") & System.IO.Path.DirectorySeparatorChar
             End While
             sqldr.Close()
         Catch ex As Exception

@@ -129,6 +129,7 @@ Partial Public Class QDACreator
 
         ' The caller's ArrayList is kept by reference, so later changes to it show up here.
         aAdditionalProviders = AdditionalProvidersList
+        bProviderInfo = AdditionalProvidersList IsNot Nothing
     End Sub
 
     Private Sub CleanData()

@@ -43,5 +43,30 @@ Namespace My
                 Return defaultInstance
             End Get
         End Property
+
+        <Global.System.Configuration.ApplicationScopedSettingAttribute(),  _
+         Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
+         Global.System.Configuration.DefaultSettingValueAttribute("Data Source=127.0.0.1,14333;Initial Catalog=chirowrite;User ID=sa;Password=x;Encrypt=false;Pooling=false")>  _
+        Public ReadOnly Property QRDAConnectionString() As String
+            Get
+                Return CType(Me("QRDAConnectionString"),String)
+            End Get
+        End Property
     End Class
+End Namespace
+
+Namespace My
+
+    <Global.Microsoft.VisualBasic.HideModuleNameAttribute(),  _
+     Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
+     Global.System.Runtime.CompilerServices.CompilerGeneratedAttribute()>  _
+    Friend Module MySettingsProperty
+
+        <Global.System.ComponentModel.Design.HelpKeywordAttribute("My.Settings")>  _
+        Friend ReadOnly Property Settings() As Global.melralin.solutions.chirowrite.qrdabuilder.My.MySettings
+            Get
+                Return Global.melralin.solutions.chirowrite.qrdabuilder.My.MySettings.Default
+            End Get
+        End Property
+    End Module
 End Namespace
