@@ -464,7 +464,7 @@ Partial Public Class QDACreator
                 ' Every row is read and the last one wins. Because the compressed folder is always
                 ' appended, folderpath stays "" only when mu_setup returns no rows at all. Only
                 ' that case reaches the setup message below.
-                folderpath = System.IO.Path.Combine(sNullToEmpty(sqldr.Item("ccr_path")), "compressed") & System.IO.Path.DirectorySeparatorChar
+                folderpath = Path.Combine(sNullToEmpty(sqldr.Item("ccr_path")), "compressed") & Path.DirectorySeparatorChar
             End While
             sqldr.Close()
         Catch ex As Exception
