@@ -12,6 +12,7 @@ Imports System.Threading
 Imports Mono.Data.Sqlite
 
 Module SqlServerStandIn
+    Private Const ServerName As String = "SqlServerStandIn"
     Private db As SqliteConnection
 
     Sub Main(ByVal args As String())
@@ -115,12 +116,11 @@ Module SqlServerStandIn
     End Sub
 
     Private Sub WriteLoginAck(ByVal w As BinaryWriter)
-        Dim name As Byte() = Encoding.Unicode.GetBytes("SqlServerStandIn")
         w.Write(CByte(&HAD))
-        w.Write(CUShort(1 + 4 + 1 + name.Length + 4))
+        w.Write(CUShort(1 + 4 + 1 + ServerName.Length * 2 + 4))
         w.Write(CByte(1))
         w.Write(New Byte() {&H74, 0, 0, 4})
-        WriteBVarChar(w, "SqlServerStandIn")
+        WriteBVarChar(w, ServerName)
         w.Write(New Byte() {15, 0, 7, 208})
         WriteDone(w, 0, 0, 0)
     End Sub
@@ -165,15 +165,14 @@ Module SqlServerStandIn
             Catch ex As SqliteException
                 result = New BinaryWriter(New MemoryStream())
                 Dim message As Byte() = Encoding.Unicode.GetBytes(ex.Message)
-                Dim server As Byte() = Encoding.Unicode.GetBytes("SqlServerStandIn")
                 result.Write(CByte(&HAA))
-                result.Write(CUShort(4 + 1 + 1 + 2 + message.Length + 1 + server.Length + 1 + 4))
+                result.Write(CUShort(4 + 1 + 1 + 2 + message.Length + 1 + ServerName.Length * 2 + 1 + 4))
                 result.Write(50000)
                 result.Write(CByte(1))
                 result.Write(CByte(16))
                 result.Write(CUShort(message.Length \ 2))
                 result.Write(message)
-                WriteBVarChar(result, "SqlServerStandIn")
+                WriteBVarChar(result, ServerName)
                 WriteBVarChar(result, "")
                 result.Write(1)
                 WriteDone(result, 2, 0, 0)
