@@ -96,6 +96,7 @@ Public Class CatIIITests
         Assert.Equal({"20140101", "20141231"}, Values(doc, ns, "//h:act/h:effectiveTime/*/@value"))
         Assert.Equal({"0.75"}, Values(doc, ns, "//h:value[@xsi:type='REAL']/@value"))
         Assert.Equal(4, doc.SelectNodes("//h:organizer/h:component/h:observation[h:value/@xsi:type='CD']", ns).Count)
+        Assert.Contains("Reporting period: 01 January 2014 - 31 December 2014", doc.SelectSingleNode("//h:section[h:code/@code='55187-9']/h:text", ns).InnerText)
 
         Dim result As String = Nothing
         Dim texts As List(Of String) = AnswerMessageBoxes(DialogResult.OK, Sub() result = loaded.LoadCDA(saved & ".missing"))

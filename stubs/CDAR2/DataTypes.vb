@@ -204,5 +204,7 @@ End Class
 <XmlType([Namespace]:=V3)>
 Public Class StrucDocText
     <XmlText> Public Text As String()
+    ' The narrative's elements, as a saved document is read back, written again after Text.
+    <XmlAnyElement> Public Any As Xml.XmlElement()
     <XmlAttribute> Public mediaType As String
 End Class
