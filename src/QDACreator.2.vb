@@ -31,8 +31,8 @@ Partial Public Class QDACreator
             PerformanceRateList = oQMStats.PerformanceRate
             Dim html As String = ""
             Dim html2 As String = ""
-            ' The measure title and both identifiers are placed into the markup exactly as stored.
-            html = "<table border=""1"" width=""100%""><thead><tr><th>eMeasure Title</th><th>Version neutral identifier</th><th>Version specific identifier</th></tr></thead><tbody><tr><td>" & oQMStats.MeasureTitle & "</td><td>" & oQMStats.VersionNeutralIdentifier & "</td><td>" & oQMStats.VersionSpecificIdentifier & "</td></tr></tbody></table>"
+            ' The measure title and both identifiers are escaped before they enter the markup.
+            html = "<table border=""1"" width=""100%""><thead><tr><th>eMeasure Title</th><th>Version neutral identifier</th><th>Version specific identifier</th></tr></thead><tbody><tr><td>" & EncodeText(oQMStats.MeasureTitle) & "</td><td>" & EncodeText(oQMStats.VersionNeutralIdentifier) & "</td><td>" & EncodeText(oQMStats.VersionSpecificIdentifier) & "</td></tr></tbody></table>"
             html2 = "<list>"
             Dim count As Integer = 1
             Dim sPlural As String = ""
@@ -137,6 +137,7 @@ Partial Public Class QDACreator
             ' This starts with one slot. The ReDim Preserve calls below resize it to i + 1 before
             ' each assignment.
             objOrganizer.component = New POCD_MT000040Component4(0) {}
+            i = 0
 
             ' Rate components are added before any population observations. The organizer
             ' therefore lists all rates first, then the populations in list order.
@@ -153,11 +154,11 @@ Partial Public Class QDACreator
             Next
 
             Dim sObsRef As String
-            sObsRef = ""
 
             ' Each population count becomes one Assertion observation, linked back to the measure
             ' population through sObsRef.
             For Each oPopCounts As PopulationCounts In PopulationCountList
+                sObsRef = ""
                 ' Each population type selects its own id lookup. All lookups share the measure's
                 ' CMS_No and SecondObsPopulation.
                 If oPopCounts.PopulationType = ObservationPopulationInclusion.Numerator Then

@@ -360,7 +360,7 @@ Partial Public Class QDACreator
         doc.templateId(0).root = "2.16.840.1.113883.10.20.27.1.1"
 
         doc.id = New II
-        doc.id.root = "26a42253-99f5-48e7-9274-b467c6c7f623"
+        doc.id.root = Guid.NewGuid.ToString
 
         ' Setup the CE code
         doc.code = New CE
@@ -376,10 +376,9 @@ Partial Public Class QDACreator
         CType(doc.title, ST).Text(0) = "QRDA Calculated Summary Report"
 
         doc.effectiveTime = New TS
-        ' Today has no time of day, so the time part is always 000000. The zz specifier adds the
-        ' local signed hour offset, for example -05. The author and authenticator times below use
-        ' Now and so carry the real clock time.
-        doc.effectiveTime.value = System.DateTime.Today.ToString("yyyyMMddHHmmsszz")
+        ' The zz specifier adds the local signed hour offset, for example -05. The author and
+        ' authenticator times below also use Now.
+        doc.effectiveTime.value = System.DateTime.Now.ToString("yyyyMMddHHmmsszz")
 
         ' Setup the CE code
         doc.confidentialityCode = New CE
@@ -527,10 +526,10 @@ Partial Public Class QDACreator
         'Handling service events
         servicesEventsIvl.Items = New QTY(1) {}
         Dim servicesEventLow As New IVXB_TS
-        ' A blank StartDt leaves the low bound without a value, but the element is still added and
-        ' marked inclusive. A non-blank value that CDate cannot parse under the current culture
-        ' throws InvalidCastException.
-        If StartDt.Trim <> "" Then
+        ' A blank StartDt or "-" leaves the low bound without a value, but the element is still
+        ' added and marked inclusive. Any other value that CDate cannot parse under the current
+        ' culture throws InvalidCastException.
+        If StartDt.Trim <> "" And StartDt.Trim <> "-" Then
             servicesEventLow.Value = CDate(StartDt).ToString("yyyyMMddHHmmsszz")
         End If
 
@@ -539,9 +538,9 @@ Partial Public Class QDACreator
         servicesEventsIvl.Items(0) = servicesEventLow
 
         Dim servicesEventHigh As New IVXB_TS
-        ' A blank EndDt is handled like a blank StartDt: the high bound is added with no value. An
-        ' unparseable value throws.
-        If EndDt.Trim <> "" Then
+        ' A blank EndDt or "-" is handled like a blank StartDt: the high bound is added with no
+        ' value. Any other unparseable value throws.
+        If EndDt.Trim <> "" And EndDt.Trim <> "-" Then
             servicesEventHigh.Value = CDate(EndDt).ToString("yyyyMMddHHmmsszz")
         End If
 
@@ -663,7 +662,7 @@ Partial Public Class QDACreator
                     PrevONobj2.Text(0) = iPerformer.Name
                     PrevProviderAssignedEntity.representedOrganization.name = New [ON](0) {}
                     PrevProviderAssignedEntity.representedOrganization.name(0) = New [ON]
-                    PrevProviderAssignedEntity.representedOrganization.name(0) = CType(ONobj2.Clone(), [ON])
+                    PrevProviderAssignedEntity.representedOrganization.name(0) = CType(PrevONobj2.Clone(), [ON])
                     PrevProviderAssignedEntity.representedOrganization.telecom = New TEL(0) {}
                     PrevProviderAssignedEntity.representedOrganization.telecom(0) = New TEL
                     PrevProviderAssignedEntity.representedOrganization.telecom(0) = CType(tel1.Clone(), TEL)

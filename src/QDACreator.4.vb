@@ -39,7 +39,7 @@ Partial Public Class QDACreator
         postalCodeComponent.code.code = "184102003"
         postalCodeComponent.code.displayName = "patient postal code"
         postalCodeComponent.code.codeSystem = "2.16.840.1.113883.6.96"
-        postalCodeComponent.code.codeSystemName = "ActCode"
+        postalCodeComponent.code.codeSystemName = "SNOMED-CT"
 
         postalCodeComponent.statusCode = New CS
         postalCodeComponent.statusCode.code = "completed"
@@ -68,7 +68,6 @@ Partial Public Class QDACreator
     ''' </summary>
     Private Sub AddContinuousVariableMeasure(ByRef component As Object, ByVal value As String, ByVal valueUnits As String, ByVal externObsRef As String, ByVal ObsRangeValue As Integer)
 
-        externObsRef = "bcefe756-fb9f-4e46-aadc-d19de340b6b5"
 
 
         ' This observation will be in the data criteria section of the document.
@@ -196,7 +195,7 @@ Partial Public Class QDACreator
         EthnicityValue.code = EthnicCode
         EthnicityValue.displayName = EthnicDescription
         EthnicityValue.codeSystem = "2.16.840.1.113883.6.238"
-        EthnicityValue.codeSystemName = "Race &amp; Ethnicity - CDC"
+        EthnicityValue.codeSystemName = "Race & Ethnicity - CDC"
 
         ethnicityComponent.value(0) = EthnicityValue
 
@@ -307,7 +306,7 @@ Partial Public Class QDACreator
         RaceValue.code = RaceCode
         RaceValue.displayName = RaceDescription
         RaceValue.codeSystem = "2.16.840.1.113883.6.238"
-        RaceValue.codeSystemName = "Race &amp; Ethnicity - CDC"
+        RaceValue.codeSystemName = "Race & Ethnicity - CDC"
 
         raceComponent.value(0) = RaceValue
 
@@ -414,9 +413,8 @@ Partial Public Class QDACreator
         prComponent.value = New ANY(0) {}
         prComponent.value(0) = New REAL
         Dim perfValue As New REAL
-        ' Decimal.ToString uses the current culture, so the decimal separator in this value
-        ' follows the machine's regional settings.
-        perfValue.value = PerformanceRateValue.ToString
+        ' The invariant culture writes the period as the decimal separator on every machine.
+        perfValue.value = PerformanceRateValue.ToString(Globalization.CultureInfo.InvariantCulture)
         prComponent.value(0) = perfValue
 
         prComponent.reference = New POCD_MT000040Reference(0) {}
@@ -513,10 +511,10 @@ Partial Public Class QDACreator
             BuildCatIMeasureSection(header, sqr.QMList)
             BuildCatIPatientData(header, sqr.QMList)
             BuildCatIClosing(header)
-            ' First and last name are joined with no separator. The time uses hh (12-hour clock)
-            ' plus tt (AM/PM) and has one-second resolution. Two patients with the same first and
-            ' last name processed in the same second get the same path.
-            sFilename = oPatientObj.FirstName & oPatientObj.LastName & "-" & Format(Now, "yyyy_MM_dd_hh_mm_ss_tt") & ".xml"
+            ' First and last name are joined with no separator. The patient id keeps apart two
+            ' patients of the same name, as the time, with hh (12-hour clock) plus tt (AM/PM),
+            ' has one-second resolution.
+            sFilename = oPatientObj.FirstName & oPatientObj.LastName & "-" & oPatientObj.PatientID & "-" & Format(Now, "yyyy_MM_dd_hh_mm_ss_tt") & ".xml"
             sFilePath = folderpath & sFilename
             ' Only files the save reports as written are zipped and later deleted.
             If SaveCDAWriteToFile(sFilePath, header) Then
@@ -590,7 +588,7 @@ Partial Public Class QDACreator
                     "<code code=""55182-0"" codeSystem=""2.16.840.1.113883.6.1"" codeSystemName=""LOINC"" displayName=""Quality Measure Report""/>" & _
                     "<title>QRDA Incidence Report</title>" & _
                     "<!-- This is the document creation time -->" & _
-                    "<effectiveTime value=""" & Today.ToString("yyyyMMddHHmmss") & """/>" & _
+                    "<effectiveTime value=""" & Now.ToString("yyyyMMddHHmmss") & """/>" & _
                     "<confidentialityCode code=""N"" codeSystem=""2.16.840.1.113883.5.25""/>" & _
                     "<languageCode code=""eng""/>" & _
                     "<!-- reported patient -->" & _
@@ -599,17 +597,17 @@ Partial Public Class QDACreator
                     "<!--PatientId-->" & _
                     "<id extension=""" & Me.oPatientObj.PatientId & """ root=""2.16.840.1.113883.4.572""/>" & _
                     "<addr use=""HP"">" & _
-                    "<streetAddressLine>" & patientAddress & "</streetAddressLine>" & _
-                    "<city>" & Me.oPatientObj.Address.City & "</city>" & _
-                    "<state>" & Me.oPatientObj.Address.State & "</state>" & _
-                    "<postalCode>" & Me.oPatientObj.Address.PostalCode & "</postalCode>" & _
-                    "<country>" & Me.oPatientObj.Address.Country & "</country>" & _
+                    "<streetAddressLine>" & EncodeText(patientAddress) & "</streetAddressLine>" & _
+                    "<city>" & EncodeText(Me.oPatientObj.Address.City) & "</city>" & _
+                    "<state>" & EncodeText(Me.oPatientObj.Address.State) & "</state>" & _
+                    "<postalCode>" & EncodeText(Me.oPatientObj.Address.PostalCode) & "</postalCode>" & _
+                    "<country>" & EncodeText(Me.oPatientObj.Address.Country) & "</country>" & _
                     "</addr>" & _
                     "<telecom use=""WP"" value=""tel:" & (Me.oPatientObj.Phone1.Telephone) & """/>" & _
                     "<patient>" & _
                     "<name>" & _
-                    "<given>" & Me.oPatientObj.FirstName & "</given>" & _
-                    "<family>" & Me.oPatientObj.LastName & "</family>" & _
+                    "<given>" & EncodeText(Me.oPatientObj.FirstName) & "</given>" & _
+                    "<family>" & EncodeText(Me.oPatientObj.LastName) & "</family>" & _
                     "</name>" & _
                     "<administrativeGenderCode code=""" & Me.oPatientObj.Sex.Code & """ codeSystem=""2.16.840.1.113883.5.1"" codeSystemName=""HL7 AdministrativeGender""/>" & _
                     "<birthTime value=""" & CDate(Me.oPatientObj.BirthTime).ToString("yyyyMMddHHmmss") & """/>" & _
@@ -629,18 +627,18 @@ Partial Public Class QDACreator
                     "<assignedAuthor>" & _
                     "<id extension=""" & Me.oProviderObj.ProviderId & """ root=""2.16.840.1.113883.4.6""/>" & _
                     "<addr>" & _
-                    "<streetAddressLine>" & providerAddress & "</streetAddressLine>" & _
-                    "<city>" & Me.oProviderObj.Address.City & "</city>" & _
-                    "<state>" & Me.oProviderObj.Address.State & "</state>" & _
-                    "<postalCode>" & Me.oProviderObj.Address.PostalCode & "</postalCode>" & _
-                    "<country>" & Me.oProviderObj.Address.Country & "</country>" & _
+                    "<streetAddressLine>" & EncodeText(providerAddress) & "</streetAddressLine>" & _
+                    "<city>" & EncodeText(Me.oProviderObj.Address.City) & "</city>" & _
+                    "<state>" & EncodeText(Me.oProviderObj.Address.State) & "</state>" & _
+                    "<postalCode>" & EncodeText(Me.oProviderObj.Address.PostalCode) & "</postalCode>" & _
+                    "<country>" & EncodeText(Me.oProviderObj.Address.Country) & "</country>" & _
                     "</addr>" & _
                     "<telecom use=""WP"" value=""tel:" & (Me.oProviderObj.Phone1.Telephone) & """/>" & _
                     "<assignedPerson>" & _
                     "<name>" & _
-                    "<prefix>" & Me.oAdminPersonObj.Title & "</prefix>" & _
-                    "<family>" & Me.oAdminPersonObj.LastName & "</family>" & _
-                    "<given>" & Me.oAdminPersonObj.FirstName & "</given>" & _
+                    "<prefix>" & EncodeText(Me.oAdminPersonObj.Title) & "</prefix>" & _
+                    "<family>" & EncodeText(Me.oAdminPersonObj.LastName) & "</family>" & _
+                    "<given>" & EncodeText(Me.oAdminPersonObj.FirstName) & "</given>" & _
                     "</name>" & _
                     "</assignedPerson>" & _
                     "</assignedAuthor>" & _
@@ -649,14 +647,14 @@ Partial Public Class QDACreator
                     "<assignedCustodian>" & _
                     "<representedCustodianOrganization>" & _
                     "<id root=""2.16.840.1.113883.19.5""/>" & _
-                    "<name>" & Me.oProviderObj.Address.OrganizationName & "</name>" & _
+                    "<name>" & EncodeText(Me.oProviderObj.Address.OrganizationName) & "</name>" & _
                     "<telecom use=""WP"" value=""tel:" & (Me.oProviderObj.Phone1.Telephone) & """/>" & _
                     "<addr>" & _
-                    "<streetAddressLine>" & providerAddress & "</streetAddressLine>" & _
-                    "<city>" & Me.oProviderObj.Address.City & "</city>" & _
-                    "<state>" & Me.oProviderObj.Address.State & "</state>" & _
-                    "<postalCode>" & Me.oProviderObj.Address.PostalCode & "</postalCode>" & _
-                    "<country>" & Me.oProviderObj.Address.Country & "</country>" & _
+                    "<streetAddressLine>" & EncodeText(providerAddress) & "</streetAddressLine>" & _
+                    "<city>" & EncodeText(Me.oProviderObj.Address.City) & "</city>" & _
+                    "<state>" & EncodeText(Me.oProviderObj.Address.State) & "</state>" & _
+                    "<postalCode>" & EncodeText(Me.oProviderObj.Address.PostalCode) & "</postalCode>" & _
+                    "<country>" & EncodeText(Me.oProviderObj.Address.Country) & "</country>" & _
                     "</addr>" & _
                     "</representedCustodianOrganization>" & _
                     "</assignedCustodian>" & _
@@ -667,22 +665,22 @@ Partial Public Class QDACreator
                     "<assignedEntity>" & _
                     "<id root=""bc01a5d1-3a34-4286-82cc-43eb04c972a7""/>" & _
                     "<addr>" & _
-                    "<streetAddressLine>" & providerAddress & "</streetAddressLine>" & _
-                    "<city>" & Me.oProviderObj.Address.City & "</city>" & _
-                    "<state>" & Me.oProviderObj.Address.State & "</state>" & _
-                    "<postalCode>" & Me.oProviderObj.Address.PostalCode & "</postalCode>" & _
-                    "<country>" & Me.oProviderObj.Address.Country & "</country>" & _
+                    "<streetAddressLine>" & EncodeText(providerAddress) & "</streetAddressLine>" & _
+                    "<city>" & EncodeText(Me.oProviderObj.Address.City) & "</city>" & _
+                    "<state>" & EncodeText(Me.oProviderObj.Address.State) & "</state>" & _
+                    "<postalCode>" & EncodeText(Me.oProviderObj.Address.PostalCode) & "</postalCode>" & _
+                    "<country>" & EncodeText(Me.oProviderObj.Address.Country) & "</country>" & _
                     "</addr>" & _
                     "<telecom use=""WP"" value=""tel:" & (Me.oProviderObj.Phone1.Telephone) & """/>" & _
                     "<assignedPerson>" & _
                     "<name>" & _
-                    "<given>" & Me.oAdminPersonObj.FirstName & "</given>" & _
-                    "<family>" & Me.oAdminPersonObj.LastName & "</family>" & _
+                    "<given>" & EncodeText(Me.oAdminPersonObj.FirstName) & "</given>" & _
+                    "<family>" & EncodeText(Me.oAdminPersonObj.LastName) & "</family>" & _
                     "</name>" & _
                     "</assignedPerson>" & _
                     "<representedOrganization>" & _
                     "<id root=""2.16.840.1.113883.19.5""/>" & _
-                    "<name>" & Me.oProviderObj.Address.OrganizationName & "</name>" & _
+                    "<name>" & EncodeText(Me.oProviderObj.Address.OrganizationName) & "</name>" & _
                     "</representedOrganization>" & _
                     "</assignedEntity>" & _
                     "</legalAuthenticator>" & _

@@ -20,8 +20,7 @@ Partial Public Class QDACreator
     ''' <summary>
     ''' Appends one communication act. The direction comes from the participants: the patient is the
     ''' author (AUT) and a medical practitioner is the recipient (IRCP). Code, CodeSystem,
-    ''' CodeSystemName, Description and ValueSet are inserted as-is with no XML escaping, so a value
-    ''' holding a double quote, an ampersand or a less-than sign produces malformed output.
+    ''' CodeSystemName, Description and ValueSet are escaped by EncodeText before they are inserted.
     ''' </summary>
     Private Sub AddCommPatientToProvider(ByRef xmlBody As String, Comm As CommPatientToProvider)
 
@@ -33,8 +32,8 @@ Partial Public Class QDACreator
         xmlBody &= "<entry><act classCode=""ACT"" moodCode=""EVN"">" & _
                             "<templateId root=""2.16.840.1.113883.10.20.24.3.2""/>" & _
                             "<id root=""F3D6FD73-B2C0-4274-BFD2-A485957734DB""/>" & _
-                            "<code code=""" & Comm.Code & """ codeSystem=""" & Comm.CodeSystem & """ codeSystemName=""" & Comm.CodeSystemName & """ displayName=""" & Comm.Description & """ sdtc:valueSet=""" & Comm.ValueSet & """/>" & _
-                            "<text>Communication, From patient to provider: " & Comm.Description & "</text>" & _
+                            "<code code=""" & EncodeText(Comm.Code) & """ codeSystem=""" & EncodeText(Comm.CodeSystem) & """ codeSystemName=""" & EncodeText(Comm.CodeSystemName) & """ displayName=""" & EncodeText(Comm.Description) & """ sdtc:valueSet=""" & EncodeText(Comm.ValueSet) & """/>" & _
+                            "<text>Communication, From patient to provider: " & EncodeText(Comm.Description) & "</text>" & _
                             "<statusCode code=""completed""/>" & _
                             "<effectiveTime>" & _
                                 "<low value=""" & CDate(Comm.StartDt).ToString("yyyyMMdd") & """/>" & _
@@ -65,8 +64,8 @@ Partial Public Class QDACreator
         xmlBody &= "<entry><act classCode=""ACT"" moodCode=""EVN"">" & _
                             "<templateId root=""2.16.840.1.113883.10.20.24.3.4""/>" & _
                             "<id root=""F3D6FD73-B2C0-4274-BFD2-A485957734DB""/>" & _
-                            "<code code=""" & Comm.Code & """ codeSystem=""" & Comm.CodeSystem & """ codeSystemName=""" & Comm.CodeSystemName & """ displayName=""" & Comm.Description & """ sdtc:valueSet=""" & Comm.ValueSet & """/>" & _
-                            "<text>Communication, From provider to provider: " & Comm.Description & "</text>" & _
+                            "<code code=""" & EncodeText(Comm.Code) & """ codeSystem=""" & EncodeText(Comm.CodeSystem) & """ codeSystemName=""" & EncodeText(Comm.CodeSystemName) & """ displayName=""" & EncodeText(Comm.Description) & """ sdtc:valueSet=""" & EncodeText(Comm.ValueSet) & """/>" & _
+                            "<text>Communication, From provider to provider: " & EncodeText(Comm.Description) & "</text>" & _
                             "<statusCode code=""completed""/>" & _
                             "<effectiveTime>" & _
                                 "<low value=""" & CDate(Comm.StartDt).ToString("yyyyMMdd") & """/>" & _
@@ -100,8 +99,7 @@ Partial Public Class QDACreator
 
         ' Here low and high use single-quoted attributes, unlike most of this file, so an edit
         ' must keep each quote pair matching. The problem status sub-observation is fixed to the
-        ' active status code whatever the diagnosis object holds, and the Description and ValueSet
-        ' in the text element are not escaped.
+        ' active status code whatever the diagnosis object holds.
         xmlBody &= "<entry>" & _
                             "<observation classCode=""OBS"" moodCode=""EVN"">" & _
                                 "<!--  Problem observation template -->" & _
@@ -110,7 +108,7 @@ Partial Public Class QDACreator
                                 "<templateId root=""2.16.840.1.113883.10.20.24.3.11""/>" & _
                                 "<id root=""1.3.6.1.4.1.115"" extension=""5372dfab1d41c8fe9c0000aa""/>" & _
                                 "<code code=""282291009"" displayName=""diagnosis"" codeSystem=""2.16.840.1.113883.6.96"" codeSystemName=""SNOMED-CT""/>" & _
-                                "<text>Diagnosis, Active: " & diagnosisObj.Description & " (Code List: " & diagnosisObj.ValueSet & ")</text>" & _
+                                "<text>Diagnosis, Active: " & EncodeText(diagnosisObj.Description) & " (Code List: " & EncodeText(diagnosisObj.ValueSet) & ")</text>" & _
                                 "<statusCode code=""completed""/>" & _
                                 "<effectiveTime>" & _
                                     "<!-- Attribute: admission datetime -->" & _
@@ -118,7 +116,7 @@ Partial Public Class QDACreator
                                     "<!-- Attribute: discharge datetime -->" & _
                                     "<high nullFlavor='UNK'/>" & _
                                  "</effectiveTime>" & _
-                                 "<value code=""" & diagnosisObj.Code & """ codeSystem=""" & diagnosisObj.CodeSystem & """ xsi:type=""CD"" sdtc:valueSet=""" & diagnosisObj.ValueSet & """/>" & _
+                                 "<value code=""" & EncodeText(diagnosisObj.Code) & """ codeSystem=""" & EncodeText(diagnosisObj.CodeSystem) & """ xsi:type=""CD"" sdtc:valueSet=""" & EncodeText(diagnosisObj.ValueSet) & """/>" & _
                                  "<entryRelationship typeCode=""REFR"">" & _
                                     "<observation classCode=""OBS"" moodCode=""EVN"">" & _
                                         "<!-- Problem Status (consolidation) template -->" & _
@@ -151,7 +149,7 @@ Partial Public Class QDACreator
                                 "<templateId root=""2.16.840.1.113883.10.20.24.3.13""/>" & _
                                 "<id root=""2a620155-9d11-439e-92b3-5d9815ff4de8""/>" & _
                                 "<code code=""282291009"" displayName=""diagnosis"" codeSystem=""2.16.840.1.113883.6.96"" codeSystemName=""SNOMED-CT""/>" & _
-                                "<text>Diagnosis, Inactive: " & diagnosisObj.Description & " (Code List: " & diagnosisObj.ValueSet & ")</text>" & _
+                                "<text>Diagnosis, Inactive: " & EncodeText(diagnosisObj.Description) & " (Code List: " & EncodeText(diagnosisObj.ValueSet) & ")</text>" & _
                                 "<statusCode code=""completed""/>" & _
                                 "<effectiveTime>" & _
                                     "<!-- Attribute: admission datetime -->" & _
@@ -159,7 +157,7 @@ Partial Public Class QDACreator
                                     "<!-- Attribute: discharge datetime -->" & _
                                     "<high value='" & CDate(diagnosisObj.EndDt).ToString("yyyyMMddHHmmss") & "'/>" & _
                                 "</effectiveTime>" & _
-                                 "<value code=""" & diagnosisObj.Code & """ codeSystem=""" & diagnosisObj.CodeSystem & """ xsi:type=""CD"" sdtc:valueSet=""" & diagnosisObj.ValueSet & """/>" & _
+                                 "<value code=""" & EncodeText(diagnosisObj.Code) & """ codeSystem=""" & EncodeText(diagnosisObj.CodeSystem) & """ xsi:type=""CD"" sdtc:valueSet=""" & EncodeText(diagnosisObj.ValueSet) & """/>" & _
                                  "<entryRelationship typeCode=""REFR"">" & _
                                     "<observation classCode=""OBS"" moodCode=""EVN"">" & _
                                         "<!-- Problem Status (consolidation) template -->" & _
@@ -191,7 +189,7 @@ Partial Public Class QDACreator
                                 "<templateId root=""2.16.840.1.113883.10.20.24.3.14""/>" & _
                                 "<id root=""2a620155-9d11-439e-92b3-5d9815ff4de8""/>" & _
                                 "<code code=""282291009"" displayName=""diagnosis"" codeSystem=""2.16.840.1.113883.6.96"" codeSystemName=""SNOMED-CT""/>" & _
-                                "<text>Diagnosis, Resolved: " & diagnosisObj.Description & " (Code List: " & diagnosisObj.ValueSet & ")</text>" & _
+                                "<text>Diagnosis, Resolved: " & EncodeText(diagnosisObj.Description) & " (Code List: " & EncodeText(diagnosisObj.ValueSet) & ")</text>" & _
                                 "<statusCode code=""completed""/>" & _
                                 "<effectiveTime>" & _
                                     "<!-- Attribute: admission datetime -->" & _
@@ -199,13 +197,13 @@ Partial Public Class QDACreator
                                     "<!-- Attribute: discharge datetime -->" & _
                                     "<high value='" & CDate(diagnosisObj.EndDt).ToString("yyyyMMddHHmmss") & "'/>" & _
                                 "</effectiveTime>" & _
-                                 "<value code=""" & diagnosisObj.Code & """ codeSystem=""" & diagnosisObj.CodeSystem & """ xsi:type=""CD"" sdtc:valueSet=""" & diagnosisObj.ValueSet & """/>" & _
+                                 "<value code=""" & EncodeText(diagnosisObj.Code) & """ codeSystem=""" & EncodeText(diagnosisObj.CodeSystem) & """ xsi:type=""CD"" sdtc:valueSet=""" & EncodeText(diagnosisObj.ValueSet) & """/>" & _
                                  "<entryRelationship typeCode=""REFR"">" & _
                                     "<observation classCode=""OBS"" moodCode=""EVN"">" & _
                                         "<!-- Problem Status (consolidation) template -->" & _
                                         "<templateId root=""2.16.840.1.113883.10.20.22.4.6""/>" & _
                                         "<!-- Problem Status, Resolved template -->" & _
-                                        "<templateId root=""2.16.840.1.113883.10.20.24.3.95""/>" & _
+                                        "<templateId root=""2.16.840.1.113883.10.20.24.3.96""/>" & _
                                         "<id root=""bb0df042-77ee-4ee2-bc85-24adffdef4cc""/>" & _
                                         "<code code=""33999-4"" codeSystem=""2.16.840.1.113883.6.1"" codeSystemName=""LOINC"" displayName=""status""/>" & _
                                         "<statusCode code=""completed""/>" & _
@@ -243,8 +241,8 @@ Partial Public Class QDACreator
                                 "<!-- Diagnostic Study, Performed template -->" & _
                                 "<templateId root=""2.16.840.1.113883.10.20.24.3.18""/>" & _
                                 "<id root=""1fad091f-7b4e-4661-b61c-53f9a82515b6""/>" & _
-                                "<code code=""" & diagnosticStudy.Code & """ codeSystem=""" & diagnosticStudy.CodeSystem & """ displayName=""" & diagnosticStudy.Description & """ codeSystemName=""" & diagnosticStudy.CodeSystemName & """ sdtc:valueSet=""" & diagnosticStudy.ValueSet & """/>" & _
-                                "<text>Diagnostic Study, Performed: " & diagnosticStudy.Description & "</text>" & _
+                                "<code code=""" & EncodeText(diagnosticStudy.Code) & """ codeSystem=""" & EncodeText(diagnosticStudy.CodeSystem) & """ displayName=""" & EncodeText(diagnosticStudy.Description) & """ codeSystemName=""" & EncodeText(diagnosticStudy.CodeSystemName) & """ sdtc:valueSet=""" & EncodeText(diagnosticStudy.ValueSet) & """/>" & _
+                                "<text>Diagnostic Study, Performed: " & EncodeText(diagnosticStudy.Description) & "</text>" & _
                                 "<statusCode code=""completed""/>" & _
                                 "<effectiveTime>" & _
                                      "<!-- Attribute: Start Datetime -->" & _
@@ -259,8 +257,8 @@ Partial Public Class QDACreator
                                             "<code code=""410666004"" codeSystem = ""2.16.840.1.113883.6.96"" displayName = ""reason"" codeSystemName=""SNOMED CT""/>" & _
                                             "<statusCode code=""completed""/>" & _
                                             "<effectiveTime value='" & CDate(diagnosticStudy.StartDt).ToString("yyyyMMddHHmmss") & "'/>" & _
-                                            "<value xsi:type=""CD"" code = """ & diagnosticStudy.ReasonCode & """ codeSystem = """ & diagnosticStudy.ReasonCodeSystem & """ codeSystemName = """ & diagnosticStudy.ReasonCodeSystemName & """ displayName=""" & _
-                                                diagnosticStudy.ReasonDisplayName & """/>" & _
+                                            "<value xsi:type=""CD"" code = """ & EncodeText(diagnosticStudy.ReasonCode) & """ codeSystem = """ & EncodeText(diagnosticStudy.ReasonCodeSystem) & """ codeSystemName = """ & EncodeText(diagnosticStudy.ReasonCodeSystemName) & """ displayName=""" & _
+                                                EncodeText(diagnosticStudy.ReasonDisplayName) & """/>" & _
                                         "</observation>" & _
                                     "</entryRelationship>" & _
                             "</observation>" & _
@@ -277,9 +275,9 @@ Partial Public Class QDACreator
                                "<!-- Diagnostic Study, Performed template -->" & _
                                "<templateId root=""2.16.840.1.113883.10.20.24.3.18""/>" & _
                                "<id root=""1fad091f-7b4e-4661-b61c-53f9a82515b6""/>" & _
-                               "<code code=""" & diagnosticStudy.Code & """ codeSystem=""" & diagnosticStudy.CodeSystem & """ displayName=""" & diagnosticStudy.Description & """ codeSystemName=""" & diagnosticStudy.CodeSystemName & """ sdtc:valueSet=""" & _
-                                    diagnosticStudy.ValueSet & """/>" & _
-                               "<text>Diagnostic Study, Performed: " & diagnosticStudy.Description & "</text>" & _
+                               "<code code=""" & EncodeText(diagnosticStudy.Code) & """ codeSystem=""" & EncodeText(diagnosticStudy.CodeSystem) & """ displayName=""" & EncodeText(diagnosticStudy.Description) & """ codeSystemName=""" & EncodeText(diagnosticStudy.CodeSystemName) & """ sdtc:valueSet=""" & _
+                                    EncodeText(diagnosticStudy.ValueSet) & """/>" & _
+                               "<text>Diagnostic Study, Performed: " & EncodeText(diagnosticStudy.Description) & "</text>" & _
                                "<statusCode code=""completed""/>" & _
                                "<effectiveTime>" & _
                                     "<!-- Attribute: Start Datetime -->" & _
@@ -314,9 +312,9 @@ Partial Public Class QDACreator
                                     "<!-- Encounter active template -->" & _
                                     "<templateId root=""2.16.840.1.113883.10.20.24.3.21""/>" & _
                                     "<id root=""2a620155-9d11-439e-92b3-5d9815ff4de8""/>" & _
-                                    "<code code=""" & encounterObj.Code & """ displayName=""" & encounterObj.Description & """ codeSystem=""" & encounterObj.CodeSystem & """ codeSystemName=""" & encounterObj.CodeSystemName & """ sdtc:valueSet=""" & _
-                                        encounterObj.ValueSet & """/>" & _
-                                    "<text>Encounter, Active: " & encounterObj.Description & "</text>" & _
+                                    "<code code=""" & EncodeText(encounterObj.Code) & """ displayName=""" & EncodeText(encounterObj.Description) & """ codeSystem=""" & EncodeText(encounterObj.CodeSystem) & """ codeSystemName=""" & EncodeText(encounterObj.CodeSystemName) & """ sdtc:valueSet=""" & _
+                                        EncodeText(encounterObj.ValueSet) & """/>" & _
+                                    "<text>Encounter, Active: " & EncodeText(encounterObj.Description) & "</text>" & _
                                     "<statusCode code=""active""/>" & _
                                     "<effectiveTime>" & _
                                         "<!-- Attribute: admission datetime -->" & _
@@ -344,9 +342,9 @@ Partial Public Class QDACreator
                                     "<!-- Encounter active template -->" & _
                                     "<templateId root=""2.16.840.1.113883.10.20.24.3.23""/>" & _
                                     "<id root=""2a620155-9d11-439e-92b3-5d9815ff4de8""/>" & _
-                                    "<code code=""" & encounterObj.Code & """ displayName=""" & encounterObj.Description & """ codeSystem=""" & encounterObj.CodeSystem & """ codeSystemName=""" & encounterObj.CodeSystemName & """ sdtc:valueSet=""" & _
-                                        encounterObj.ValueSet & """/>" & _
-                                    "<text>Encounter, Performed: " & encounterObj.Description & "</text>" & _
+                                    "<code code=""" & EncodeText(encounterObj.Code) & """ displayName=""" & EncodeText(encounterObj.Description) & """ codeSystem=""" & EncodeText(encounterObj.CodeSystem) & """ codeSystemName=""" & EncodeText(encounterObj.CodeSystemName) & """ sdtc:valueSet=""" & _
+                                        EncodeText(encounterObj.ValueSet) & """/>" & _
+                                    "<text>Encounter, Performed: " & EncodeText(encounterObj.Description) & "</text>" & _
                                     "<statusCode code=""completed""/>" & _
                                     "<!-- Length of Stay -->" & _
                                     "<effectiveTime>" & _
@@ -380,8 +378,8 @@ Partial Public Class QDACreator
                                "<!-- Intervention Order template -->" & _
                                "<templateId root=""2.16.840.1.113883.10.20.24.3.31""/>" & _
                                "<id root=""db734647-fc99-424c-a864-7e3cda82e703""/>" & _
-                               "<code code=""" & interventionOrder.Code & """ codeSystem=""" & interventionOrder.CodeSystem & """ codeSystemName=""" & interventionOrder.CodeSystemName & """ displayName=""" & interventionOrder.Description & """ sdtc:valueSet=""" & _
-                                    interventionOrder.ValueSet & """/>" & _
+                               "<code code=""" & EncodeText(interventionOrder.Code) & """ codeSystem=""" & EncodeText(interventionOrder.CodeSystem) & """ codeSystemName=""" & EncodeText(interventionOrder.CodeSystemName) & """ displayName=""" & EncodeText(interventionOrder.Description) & """ sdtc:valueSet=""" & _
+                                    EncodeText(interventionOrder.ValueSet) & """/>" & _
                                "<statusCode code=""completed""/>" & _
                                "<author>" & _
                                    "<time value=""" & CDate(interventionOrder.StartDt).ToString("yyyyMMddHHmmss") & """/>" & _
@@ -419,9 +417,9 @@ Partial Public Class QDACreator
                                "<!-- Physical Exam, Finding template -->" & _
                                "<templateId root=""2.16.840.1.113883.10.20.24.3.57""/>" & _
                                "<id root=""391a621a-a7b6-4eb0-8daa-841e8ab3b465""/>" & _
-                               "<code code=""" & examFinding.Code & """ codeSystem=""" & examFinding.CodeSystem & """ codeSystemName=""" & examFinding.CodeSystemName & """ displayName=""" & examFinding.Description & """ sdtc:valueSet=""" & _
-                               examFinding.ValueSet & """/>" & _
-                               "<text>Physical Exam, Finding: " & examFinding.Description & "</text>" & _
+                               "<code code=""" & EncodeText(examFinding.Code) & """ codeSystem=""" & EncodeText(examFinding.CodeSystem) & """ codeSystemName=""" & EncodeText(examFinding.CodeSystemName) & """ displayName=""" & EncodeText(examFinding.Description) & """ sdtc:valueSet=""" & _
+                               EncodeText(examFinding.ValueSet) & """/>" & _
+                               "<text>Physical Exam, Finding: " & EncodeText(examFinding.Description) & "</text>" & _
                                "<statusCode code=""completed""/>" & _
                                "<effectiveTime>" & _
                                        "<!-- Attribute: Start Datetime -->" & _
@@ -429,7 +427,7 @@ Partial Public Class QDACreator
                                        "<!-- Attribute: Stop Datetime -->" & _
                                        "<high value=""" & CDate(examFinding.EndDt).ToString("yyyyMMddHHmmss") & """/>" & _
                                "</effectiveTime>" & _
-                               "<value xsi:type=""PQ"" value=""" & examFinding.Value & """ unit=""" & examFinding.ValueUnits & """/>" & _
+                               "<value xsi:type=""PQ"" value=""" & EncodeText(examFinding.Value) & """ unit=""" & EncodeText(examFinding.ValueUnits) & """/>" & _
                            "</observation>" & _
                        "</entry>"
 
@@ -462,8 +460,8 @@ Partial Public Class QDACreator
                             "<code code=""ASSERTION"" codeSystem=""2.16.840.1.113883.5.4""/>" & _
                             "<statusCode code=""completed""/>" & _
                             "<effectiveTime value=""" & CDate(charObsAssertion.StartDt).ToString("yyyyMMdd") & """/>" & _
-                            "<value xsi:type=""CD"" code=""" & charObsAssertion.Code & """ codeSystem=""" & charObsAssertion.CodeSystem & """ codeSystemName=""" & charObsAssertion.CodeSystemName & """ displayName=""" & charObsAssertion.Description & """ sdtc:valueSet=""" & _
-                            charObsAssertion.ValueSet & """/>" & _
+                            "<value xsi:type=""CD"" code=""" & EncodeText(charObsAssertion.Code) & """ codeSystem=""" & EncodeText(charObsAssertion.CodeSystem) & """ codeSystemName=""" & EncodeText(charObsAssertion.CodeSystemName) & """ displayName=""" & EncodeText(charObsAssertion.Description) & """ sdtc:valueSet=""" & _
+                            EncodeText(charObsAssertion.ValueSet) & """/>" & _
                         "</observation>" & _
                     "</entry>"
 
@@ -484,10 +482,10 @@ Partial Public Class QDACreator
                         "<observation classCode=""OBS"" moodCode=""EVN"">" & _
                             "<templateId root=""2.16.840.1.113883.10.20.24.3.55""/>" & _
                             "<id root=""4ddf1cc3-e325-472e-ad76-b2c66a5ee164""/>" & _
-                            "<code code=""48768-6"" codeSystemName=""LOINC"" displayName=""Payment source""/>" & _
+                            "<code code=""48768-6"" codeSystem=""2.16.840.1.113883.6.1"" codeSystemName=""LOINC"" displayName=""Payment source""/>" & _
                             "<statusCode code=""completed""/>" & _
-                            "<value xsi:type=""CD"" code=""" & patientCharPayer.Code & """ codeSystem=""" & patientCharPayer.CodeSystem & """ codeSystemName=""" & patientCharPayer.CodeSystemName & """ displayName=""" & patientCharPayer.Description & """ sdtc:valueSet=""" & _
-                                patientCharPayer.ValueSet & """/>" & _
+                            "<value xsi:type=""CD"" code=""" & EncodeText(patientCharPayer.Code) & """ codeSystem=""" & EncodeText(patientCharPayer.CodeSystem) & """ codeSystemName=""" & EncodeText(patientCharPayer.CodeSystemName) & """ displayName=""" & EncodeText(patientCharPayer.Description) & """ sdtc:valueSet=""" & _
+                                EncodeText(patientCharPayer.ValueSet) & """/>" & _
                         "</observation>" & _
                         "</entry>"
 

@@ -1,9 +1,7 @@
 Partial Public Class QDACreator
     ''' <summary>
-    ''' Appends one Physical Exam, Performed entry to the end of xmlBody. Field values go into
-    ''' attributes and text exactly as given, so they must already be fit for XML; nothing here
-    ''' escapes a quote, &lt; or &amp;. When bNotPerformed is False the Reason fields are not
-    ''' read.
+    ''' Appends one Physical Exam, Performed entry to the end of xmlBody. Field values are escaped
+    ''' by EncodeText. When bNotPerformed is False the Reason fields are not read.
     ''' </summary>
     Private Sub AddPatientExamPerformed(ByRef xmlBody As String, ByVal examPerformed As PatientExamPerformedStruct, ByVal bNotPerformed As Boolean)
         ' Both branches repeat the same exam markup, so a change to codes, template ids or
@@ -22,12 +20,12 @@ Partial Public Class QDACreator
                         "<!-- Physical Exam, Performed template -->" & _
                         "<templateId root=""2.16.840.1.113883.10.20.24.3.59""/>" & _
                         "<id root=""c48d899d-7201-4d1a-94ae-e8a333f8d641""/>" & _
-                        "<code code=""" & examPerformed.Code & """ " & _
-                              "codeSystem=""" & examPerformed.CodeSystem & """ " & _
-                              "codeSystemName=""" & examPerformed.CodeSystemName & """ " & _
-                              "displayName=""" & examPerformed.Description & """ " & _
-                              "sdtc:valueSet=""" & examPerformed.ValueSet & """/>" & _
-                        "<text>Physical Exam, Performed: " & examPerformed.Description & "</text>" & _
+                        "<code code=""" & EncodeText(examPerformed.Code) & """ " & _
+                              "codeSystem=""" & EncodeText(examPerformed.CodeSystem) & """ " & _
+                              "codeSystemName=""" & EncodeText(examPerformed.CodeSystemName) & """ " & _
+                              "displayName=""" & EncodeText(examPerformed.Description) & """ " & _
+                              "sdtc:valueSet=""" & EncodeText(examPerformed.ValueSet) & """/>" & _
+                        "<text>Physical Exam, Performed: " & EncodeText(examPerformed.Description) & "</text>" & _
                         "<statusCode code=""completed""/>" & _
                         "<effectiveTime>" & _
                             "<!-- Attribute: Start Datetime -->" & _
@@ -42,10 +40,10 @@ Partial Public Class QDACreator
                              "<code code=""410666004"" codeSystem = ""2.16.840.1.113883.6.96"" displayName = ""reason"" codeSystemName=""SNOMED CT""/>" & _
                              "<statusCode code=""completed""/>" & _
                              "<effectiveTime value='" & CDate(examPerformed.StartDt).ToString("yyyyMMddHHmmss") & "'/>" & _
-                             "<value xsi:type=""CD"" code = """ & examPerformed.ReasonCode & """ codeSystem = """ & _
-                              examPerformed.ReasonCodeSystem & """ codeSystemName = """ & _
-                              examPerformed.ReasonCodeSystemName & """ " & _
-                              "displayName=""" & examPerformed.ReasonDisplayName & """/>" & _
+                             "<value xsi:type=""CD"" code = """ & EncodeText(examPerformed.ReasonCode) & """ codeSystem = """ & _
+                              EncodeText(examPerformed.ReasonCodeSystem) & """ codeSystemName = """ & _
+                              EncodeText(examPerformed.ReasonCodeSystemName) & """ " & _
+                              "displayName=""" & EncodeText(examPerformed.ReasonDisplayName) & """/>" & _
                            "</observation>" & _
                           "</entryRelationship>" & _
                        "</observation>" & _
@@ -61,12 +59,12 @@ Partial Public Class QDACreator
                         "<!-- Physical Exam, Performed template -->" & _
                         "<templateId root=""2.16.840.1.113883.10.20.24.3.59""/>" & _
                         "<id root=""c48d899d-7201-4d1a-94ae-e8a333f8d641""/>" & _
-                        "<code code=""" & examPerformed.Code & """ " & _
-                              "codeSystem=""" & examPerformed.CodeSystem & """ " & _
-                              "codeSystemName=""" & examPerformed.CodeSystemName & """ " & _
-                              "displayName=""" & examPerformed.Description & """ " & _
-                              "sdtc:valueSet=""" & examPerformed.ValueSet & """/>" & _
-                        "<text>Physical Exam, Performed: " & examPerformed.Description & "</text>" & _
+                        "<code code=""" & EncodeText(examPerformed.Code) & """ " & _
+                              "codeSystem=""" & EncodeText(examPerformed.CodeSystem) & """ " & _
+                              "codeSystemName=""" & EncodeText(examPerformed.CodeSystemName) & """ " & _
+                              "displayName=""" & EncodeText(examPerformed.Description) & """ " & _
+                              "sdtc:valueSet=""" & EncodeText(examPerformed.ValueSet) & """/>" & _
+                        "<text>Physical Exam, Performed: " & EncodeText(examPerformed.Description) & "</text>" & _
                         "<statusCode code=""completed""/>" & _
                         "<effectiveTime>" & _
                             "<!-- Attribute: Start Datetime -->" & _
@@ -95,12 +93,12 @@ Partial Public Class QDACreator
                    "<!-- QRDA Procedure, Order TemplateId -->" & _
                    "<templateId root=""2.16.840.1.113883.10.20.24.3.63""/>" & _
                    "<id root=""d68b7e32-7810-4f5b-9cc2-acd54b0fd85d""/>" & _
-                   "<code code=""" & procedureOrder.Code & """ " & _
-                          "displayName=""" & procedureOrder.Description & """ " & _
-                          "codeSystem=""" & procedureOrder.CodeSystem & """ " & _
-                          "codeSystemName=""" & procedureOrder.CodeSystemName & """ " & _
-                          "sdtc:valueSet=""" & procedureOrder.ValueSet & """/>" & _
-                   "<text>Procedure, Order: " & procedureOrder.Description & "</text>" & _
+                   "<code code=""" & EncodeText(procedureOrder.Code) & """ " & _
+                          "displayName=""" & EncodeText(procedureOrder.Description) & """ " & _
+                          "codeSystem=""" & EncodeText(procedureOrder.CodeSystem) & """ " & _
+                          "codeSystemName=""" & EncodeText(procedureOrder.CodeSystemName) & """ " & _
+                          "sdtc:valueSet=""" & EncodeText(procedureOrder.ValueSet) & """/>" & _
+                   "<text>Procedure, Order: " & EncodeText(procedureOrder.Description) & "</text>" & _
                    "<statusCode code=""new""/>" & _
                    "<!-- Attribute: method-->" & _
                    "<methodCode nullFlavor=""UNK""/>" & _
@@ -132,12 +130,12 @@ Partial Public Class QDACreator
                         "<!-- Procedure, Performed TemplateId -->" & _
                         "<templateId root=""2.16.840.1.113883.10.20.24.3.64""/>" & _
                         "<id root=""d68b7e32-7810-4f5b-9cc2-acd54b0fd85d""/>" & _
-                        "<code code=""" & procedurePerformed.Code & """ " & _
-                              "displayName=""" & procedurePerformed.Description & """ " & _
-                              "codeSystem=""" & procedurePerformed.CodeSystem & """ " & _
-                              "codeSystemName=""" & procedurePerformed.CodeSystemName & """ " & _
-                              "sdtc:valueSet=""" & procedurePerformed.ValueSet & """/>" & _
-                        "<text>Procedure, Performed: " & procedurePerformed.Description & "</text>" & _
+                        "<code code=""" & EncodeText(procedurePerformed.Code) & """ " & _
+                              "displayName=""" & EncodeText(procedurePerformed.Description) & """ " & _
+                              "codeSystem=""" & EncodeText(procedurePerformed.CodeSystem) & """ " & _
+                              "codeSystemName=""" & EncodeText(procedurePerformed.CodeSystemName) & """ " & _
+                              "sdtc:valueSet=""" & EncodeText(procedurePerformed.ValueSet) & """/>" & _
+                        "<text>Procedure, Performed: " & EncodeText(procedurePerformed.Description) & "</text>" & _
                         "<statusCode code=""completed""/>" & _
                         "<effectiveTime>" & _
                             "<!-- Attribute: Start Datetime -->" & _
@@ -152,10 +150,10 @@ Partial Public Class QDACreator
                              "<code code=""410666004"" codeSystem = ""2.16.840.1.113883.6.96"" displayName = ""reason"" codeSystemName=""SNOMED CT""/>" & _
                              "<statusCode code=""completed""/>" & _
                              "<effectiveTime value='" & CDate(procedurePerformed.StartDt).ToString("yyyyMMddHHmmss") & "'/>" & _
-                             "<value xsi:type=""CD"" code = """ & procedurePerformed.ReasonCode & """ codeSystem = """ & _
-                              procedurePerformed.ReasonCodeSystem & """ codeSystemName = """ & _
-                              procedurePerformed.ReasonCodeSystemName & """ " & _
-                              "displayName=""" & procedurePerformed.ReasonDisplayName & """/>" & _
+                             "<value xsi:type=""CD"" code = """ & EncodeText(procedurePerformed.ReasonCode) & """ codeSystem = """ & _
+                              EncodeText(procedurePerformed.ReasonCodeSystem) & """ codeSystemName = """ & _
+                              EncodeText(procedurePerformed.ReasonCodeSystemName) & """ " & _
+                              "displayName=""" & EncodeText(procedurePerformed.ReasonDisplayName) & """/>" & _
                            "</observation>" & _
                           "</entryRelationship>" & _
                         "</procedure>" & _
@@ -170,12 +168,12 @@ Partial Public Class QDACreator
                         "<!-- Procedure, Performed TemplateId -->" & _
                         "<templateId root=""2.16.840.1.113883.10.20.24.3.64""/>" & _
                         "<id root=""d68b7e32-7810-4f5b-9cc2-acd54b0fd85d""/>" & _
-                        "<code code=""" & procedurePerformed.Code & """ " & _
-                              "displayName=""" & procedurePerformed.Description & """ " & _
-                              "codeSystem=""" & procedurePerformed.CodeSystem & """ " & _
-                              "codeSystemName=""" & procedurePerformed.CodeSystemName & """ " & _
-                              "sdtc:valueSet=""" & procedurePerformed.ValueSet & """/>" & _
-                        "<text>Procedure, Performed: " & procedurePerformed.Description & "</text>" & _
+                        "<code code=""" & EncodeText(procedurePerformed.Code) & """ " & _
+                              "displayName=""" & EncodeText(procedurePerformed.Description) & """ " & _
+                              "codeSystem=""" & EncodeText(procedurePerformed.CodeSystem) & """ " & _
+                              "codeSystemName=""" & EncodeText(procedurePerformed.CodeSystemName) & """ " & _
+                              "sdtc:valueSet=""" & EncodeText(procedurePerformed.ValueSet) & """/>" & _
+                        "<text>Procedure, Performed: " & EncodeText(procedurePerformed.Description) & "</text>" & _
                         "<statusCode code=""completed""/>" & _
                         "<effectiveTime>" & _
                             "<!-- Attribute: Start Datetime -->" & _
@@ -208,11 +206,11 @@ Partial Public Class QDACreator
                        "<!-- Risk Category Assessment -->" & _
                        "<templateId root=""2.16.840.1.113883.10.20.24.3.69""/>" & _
                        "<id root=""F3D6FD73-B2C0-4274-BFD2-A485957734DB""/>" & _
-                       "<code code=""" & riskCat.Code & """ " & _
-                             "displayName=""" & riskCat.Description & """ " & _
-                             "codeSystem=""" & riskCat.CodeSystem & """ " & _
-                             "codeSystemName=""" & riskCat.CodeSystemName & """ " & _
-                             "sdtc:valueSet=""" & riskCat.ValueSet & """/>" & _
+                       "<code code=""" & EncodeText(riskCat.Code) & """ " & _
+                             "displayName=""" & EncodeText(riskCat.Description) & """ " & _
+                             "codeSystem=""" & EncodeText(riskCat.CodeSystem) & """ " & _
+                             "codeSystemName=""" & EncodeText(riskCat.CodeSystemName) & """ " & _
+                             "sdtc:valueSet=""" & EncodeText(riskCat.ValueSet) & """/>" & _
                        "<text>Risk Category Assessment</text>" & _
                        "<statusCode code=""completed""/>" & _
                        "<effectiveTime nullFlavor=""NI"">" & _
@@ -224,10 +222,10 @@ Partial Public Class QDACreator
                                 "<code code=""410666004"" codeSystem = ""2.16.840.1.113883.6.96"" displayName = ""reason"" codeSystemName=""SNOMED CT""/>" & _
                                 "<statusCode code=""completed""/>" & _
                                 "<effectiveTime value='" & CDate(riskCat.StartDt).ToString("yyyyMMddHHmmss") & "'/>" & _
-                                "<value xsi:type=""CD"" code = """ & riskCat.ReasonCode & """ codeSystem = """ & _
-                                 riskCat.ReasonCodeSystem & """ codeSystemName = """ & _
-                                 riskCat.ReasonCodeSystemName & """ " & _
-                                 "displayName=""" & riskCat.ReasonDisplayName & """/>" & _
+                                "<value xsi:type=""CD"" code = """ & EncodeText(riskCat.ReasonCode) & """ codeSystem = """ & _
+                                 EncodeText(riskCat.ReasonCodeSystem) & """ codeSystemName = """ & _
+                                 EncodeText(riskCat.ReasonCodeSystemName) & """ " & _
+                                 "displayName=""" & EncodeText(riskCat.ReasonDisplayName) & """/>" & _
                                "</observation>" & _
                               "</entryRelationship>" & _
                              "</observation>" & _
@@ -242,11 +240,11 @@ Partial Public Class QDACreator
                          "<!-- Risk Category Assessment -->" & _
                          "<templateId root=""2.16.840.1.113883.10.20.24.3.69""/>" & _
                          "<id root=""F3D6FD73-B2C0-4274-BFD2-A485957734DB""/>" & _
-                         "<code code=""" & riskCat.Code & """ " & _
-                              "displayName=""" & riskCat.Description & """ " & _
-                              "codeSystem=""" & riskCat.CodeSystem & """ " & _
-                              "codeSystemName=""" & riskCat.CodeSystemName & """ " & _
-                              "sdtc:valueSet=""" & riskCat.ValueSet & """/>" & _
+                         "<code code=""" & EncodeText(riskCat.Code) & """ " & _
+                              "displayName=""" & EncodeText(riskCat.Description) & """ " & _
+                              "codeSystem=""" & EncodeText(riskCat.CodeSystem) & """ " & _
+                              "codeSystemName=""" & EncodeText(riskCat.CodeSystemName) & """ " & _
+                              "sdtc:valueSet=""" & EncodeText(riskCat.ValueSet) & """/>" & _
                          "<text>Risk Category Assessment</text>" & _
                          "<statusCode code=""completed""/>" & _
                          "<effectiveTime>" & _
@@ -287,8 +285,8 @@ Partial Public Class QDACreator
                                 "<!-- Medication Activity (consolidation) template -->" & _
                                 "<templateId root=""2.16.840.1.113883.10.20.22.4.16""/>" & _
                                 "<id root=""cc1cd6c0-bdb8-0131-cf1d-0800270f3b14""/>" & _
-                                "<text>Medication, Administered: " & medObj.Description & " " & _
-                                       "(Code List: " & medObj.ValueSet & ")</text>" & _
+                                "<text>Medication, Administered: " & EncodeText(medObj.Description) & " " & _
+                                       "(Code List: " & EncodeText(medObj.ValueSet) & ")</text>" & _
                                 "<statusCode code=""completed""/>" & _
                                 "<effectiveTime xsi:type=""IVL_TS"">" & _
                                    "<low value='" & CDate(medObj.StartDt).ToString("yyyyMMddHHmmss") & "'/>" & _
@@ -300,11 +298,11 @@ Partial Public Class QDACreator
                                       "<templateId root=""2.16.840.1.113883.10.20.22.4.23""/>" & _
                                       "<id root=""cc1cf960-bdb8-0131-cf1d-0800270f3b14""/>" & _
                                       "<manufacturedMaterial>" & _
-                                         "<code code=""" & medObj.Code & """ codeSystem=""" & _
-                                          medObj.CodeSystem & """ sdtc:valueSet=""" & _
-                                          medObj.ValueSet & """>" & _
-                                                "<originalText>Medication, Administered: " & medObj.Description & " " & _
-                                       "(Code List: " & medObj.ValueSet & ")</originalText>" & _
+                                         "<code code=""" & EncodeText(medObj.Code) & """ codeSystem=""" & _
+                                          EncodeText(medObj.CodeSystem) & """ sdtc:valueSet=""" & _
+                                          EncodeText(medObj.ValueSet) & """>" & _
+                                                "<originalText>Medication, Administered: " & EncodeText(medObj.Description) & " " & _
+                                       "(Code List: " & EncodeText(medObj.ValueSet) & ")</originalText>" & _
                                          "</code>" & _
                                       "</manufacturedMaterial>" & _
                                    "</manufacturedProduct>" & _
@@ -317,10 +315,10 @@ Partial Public Class QDACreator
                                     "<code code=""410666004"" codeSystem = ""2.16.840.1.113883.6.96"" displayName = ""reason"" codeSystemName=""SNOMED CT""/>" & _
                                     "<statusCode code=""completed""/>" & _
                                     "<effectiveTime value='" & CDate(medObj.StartDt).ToString("yyyyMMddHHmmss") & "'/>" & _
-                                    "<value xsi:type=""CD"" code = """ & medObj.ReasonCode & """ codeSystem = """ & _
-                                     medObj.ReasonCodeSystem & """ codeSystemName = """ & _
-                                     medObj.ReasonCodeSystemName & """ " & _
-                                     "displayName=""" & medObj.ReasonDisplayName & """/>" & _
+                                    "<value xsi:type=""CD"" code = """ & EncodeText(medObj.ReasonCode) & """ codeSystem = """ & _
+                                     EncodeText(medObj.ReasonCodeSystem) & """ codeSystemName = """ & _
+                                     EncodeText(medObj.ReasonCodeSystemName) & """ " & _
+                                     "displayName=""" & EncodeText(medObj.ReasonDisplayName) & """/>" & _
                                    "</observation>" & _
                           "</entryRelationship>" & _
                         "</act>" & _
@@ -346,8 +344,8 @@ Partial Public Class QDACreator
                                "<!-- Medication Activity (consolidation) template -->" & _
                                "<templateId root=""2.16.840.1.113883.10.20.22.4.16""/>" & _
                                "<id root=""cc1cd6c0-bdb8-0131-cf1d-0800270f3b14""/>" & _
-                               "<text>Medication, Administered: " & medObj.Description & " " & _
-                                      "(Code List: " & medObj.ValueSet & ")</text>" & _
+                               "<text>Medication, Administered: " & EncodeText(medObj.Description) & " " & _
+                                      "(Code List: " & EncodeText(medObj.ValueSet) & ")</text>" & _
                                "<statusCode code=""completed""/>" & _
                                "<effectiveTime xsi:type=""IVL_TS"">" & _
                                   "<low value='" & CDate(medObj.StartDt).ToString("yyyyMMddHHmmss") & "'/>" & _
@@ -359,11 +357,11 @@ Partial Public Class QDACreator
                                      "<templateId root=""2.16.840.1.113883.10.20.22.4.23""/>" & _
                                      "<id root=""cc1cf960-bdb8-0131-cf1d-0800270f3b14""/>" & _
                                      "<manufacturedMaterial>" & _
-                                        "<code code=""" & medObj.Code & """ codeSystem=""" & _
-                                         medObj.CodeSystem & """ sdtc:valueSet=""" & _
-                                         medObj.ValueSet & """>" & _
-                                               "<originalText>Medication, Administered: " & medObj.Description & " " & _
-                                      "(Code List: " & medObj.ValueSet & ")</originalText>" & _
+                                        "<code code=""" & EncodeText(medObj.Code) & """ codeSystem=""" & _
+                                         EncodeText(medObj.CodeSystem) & """ sdtc:valueSet=""" & _
+                                         EncodeText(medObj.ValueSet) & """>" & _
+                                               "<originalText>Medication, Administered: " & EncodeText(medObj.Description) & " " & _
+                                      "(Code List: " & EncodeText(medObj.ValueSet) & ")</originalText>" & _
                                         "</code>" & _
                                      "</manufacturedMaterial>" & _
                                   "</manufacturedProduct>" & _
@@ -395,7 +393,7 @@ Partial Public Class QDACreator
                          "<!-- Medication, Order template -->" & _
                          "<templateId root=""2.16.840.1.113883.10.20.24.3.47""/>" & _
                          "<id root=""86cfdef1-016f-4c00-9bfb-8088a0e0ed7c""/>" & _
-                         "<text>Medication, order: " & medObj.Description & ", " & medObj.DoseValue & " " & medObj.doseUnits & "</text>" & _
+                         "<text>Medication, order: " & EncodeText(medObj.Description) & ", " & EncodeText(medObj.DoseValue) & " " & EncodeText(medObj.doseUnits) & "</text>" & _
                          "<statusCode code=""new""/>" & _
                          "<effectiveTime xsi:type=""IVL_TS"">" & _
                             "<!-- Attribute: start datetime -->" & _
@@ -410,11 +408,11 @@ Partial Public Class QDACreator
                                   "<templateId root=""2.16.840.1.113883.10.20.22.4.23""/>" & _
                                   "<id root=""37bfe02a-3e97-4bd6-9197-bbd0ed0de79e""/>" & _
                                   "<manufacturedMaterial>" & _
-                                     "<code code=""" & medObj.Code & """ codeSystem=""" & _
-                                      medObj.CodeSystem & """ codeSystemName=""" & _
-                                      medObj.CodeSystemName & """ displayName=""" & _
-                                      medObj.Description & """ sdtc:valueSet=""" & _
-                                      medObj.ValueSet & """/>" & _
+                                     "<code code=""" & EncodeText(medObj.Code) & """ codeSystem=""" & _
+                                      EncodeText(medObj.CodeSystem) & """ codeSystemName=""" & _
+                                      EncodeText(medObj.CodeSystemName) & """ displayName=""" & _
+                                      EncodeText(medObj.Description) & """ sdtc:valueSet=""" & _
+                                      EncodeText(medObj.ValueSet) & """/>" & _
                                   "</manufacturedMaterial>" & _
                                "</manufacturedProduct>" & _
                             "</consumable>" & _
@@ -424,10 +422,10 @@ Partial Public Class QDACreator
                               "<code code=""410666004"" codeSystem = ""2.16.840.1.113883.6.96"" displayName = ""reason"" codeSystemName=""SNOMED CT""/>" & _
                               "<statusCode code=""completed""/>" & _
                              "<effectiveTime value='" & CDate(medObj.StartDt).ToString("yyyyMMddHHmmss") & "'/>" & _
-                             "<value xsi:type=""CD"" code = """ & medObj.ReasonCode & """ codeSystem = """ & _
-                                 medObj.ReasonCodeSystem & """ codeSystemName = """ & _
-                                 medObj.ReasonCodeSystemName & """ " & _
-                                 "displayName=""" & medObj.ReasonDisplayName & """/>" & _
+                             "<value xsi:type=""CD"" code = """ & EncodeText(medObj.ReasonCode) & """ codeSystem = """ & _
+                                 EncodeText(medObj.ReasonCodeSystem) & """ codeSystemName = """ & _
+                                 EncodeText(medObj.ReasonCodeSystemName) & """ " & _
+                                 "displayName=""" & EncodeText(medObj.ReasonDisplayName) & """/>" & _
                            "</observation>" & _
                         "</entryRelationship>" & _
                      "</substanceAdministration>" & _
@@ -442,7 +440,7 @@ Partial Public Class QDACreator
                  "<!-- Medication, Order template -->" & _
                  "<templateId root=""2.16.840.1.113883.10.20.24.3.47""/>" & _
                  "<id root=""86cfdef1-016f-4c00-9bfb-8088a0e0ed7c""/>" & _
-                 "<text>Medication, order: " & medObj.Description & ", " & medObj.DoseValue & " " & medObj.doseUnits & "</text>" & _
+                 "<text>Medication, order: " & EncodeText(medObj.Description) & ", " & EncodeText(medObj.DoseValue) & " " & EncodeText(medObj.doseUnits) & "</text>" & _
                  "<statusCode code=""new""/>" & _
                  "<effectiveTime xsi:type=""IVL_TS"">" & _
                     "<!-- Attribute: start datetime -->" & _
@@ -457,11 +455,11 @@ Partial Public Class QDACreator
                           "<templateId root=""2.16.840.1.113883.10.20.22.4.23""/>" & _
                           "<id root=""37bfe02a-3e97-4bd6-9197-bbd0ed0de79e""/>" & _
                           "<manufacturedMaterial>" & _
-                             "<code code=""" & medObj.Code & """ codeSystem=""" & _
-                              medObj.CodeSystem & """ codeSystemName=""" & _
-                              medObj.CodeSystemName & """ displayName=""" & _
-                              medObj.Description & """ sdtc:valueSet=""" & _
-                              medObj.ValueSet & """/>" & _
+                             "<code code=""" & EncodeText(medObj.Code) & """ codeSystem=""" & _
+                              EncodeText(medObj.CodeSystem) & """ codeSystemName=""" & _
+                              EncodeText(medObj.CodeSystemName) & """ displayName=""" & _
+                              EncodeText(medObj.Description) & """ sdtc:valueSet=""" & _
+                              EncodeText(medObj.ValueSet) & """/>" & _
                           "</manufacturedMaterial>" & _
                        "</manufacturedProduct>" & _
                     "</consumable>" & _

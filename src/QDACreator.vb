@@ -69,11 +69,6 @@ Partial Public Class QDACreator
                 sw.Close()
             End Using
 
-            ' The serializer escapes markup held in string fields, such as the narrative list
-            ' built in SummaryReportingParameters, so it is turned back into real elements
-            ' here before the text is parsed.
-            xml = xml.Replace("&lt;", "<")
-            xml = xml.Replace("&gt;", ">")
             ' StringWriter always declares utf-16, and XmlDocument.Save writes the file in the
             ' encoding named by the declaration, so this makes the saved file UTF-8.
             xml = xml.Replace("encoding=""utf-16""", "encoding=""utf-8""")
@@ -83,6 +78,15 @@ Partial Public Class QDACreator
             ' No external DTDs or entities are fetched while the string is parsed.
             xmlDoc.XmlResolver = Nothing
             xmlDoc.LoadXml(xml)
+            ' The serializer escapes markup held in string fields, such as the narrative list
+            ' built in SummaryReportingParameters, so a section text that holds no elements is
+            ' turned back into real elements here.
+            For Each narrative As XmlNode In xmlDoc.SelectNodes("//*[local-name()='section']/*[local-name()='text'][not(*)]")
+                narrative.InnerXml = narrative.InnerText
+            Next
+            ' Parsed once more, so whitespace between the narrative's elements is dropped as it is
+            ' everywhere else in the document.
+            xmlDoc.LoadXml(xmlDoc.OuterXml)
 
             ' Add the stylesheet reference.
             xmlDoc.InsertBefore(xmlDoc.CreateProcessingInstruction("xml-stylesheet", String.Format("type={0}text/xsl{1} href={2}{3}{4}", """"c, """"c, """"c, "CDA.xsl", """"c)), xmlDoc.DocumentElement)
@@ -99,14 +103,16 @@ Partial Public Class QDACreator
         Dim xmlDoc As XmlDocument
         Try
             ' These steps repeat those in SaveCDA and should be kept in step with them.
-            xml = xml.Replace("&lt;", "<")
-            xml = xml.Replace("&gt;", ">")
             xml = xml.Replace("encoding=""utf-16""", "encoding=""utf-8""")
             xml = xml.Replace("#ExternalDocFixMe#", "DOC")
 
             xmlDoc = New XmlDocument
             xmlDoc.XmlResolver = Nothing
             xmlDoc.LoadXml(xml)
+            For Each narrative As XmlNode In xmlDoc.SelectNodes("//*[local-name()='section']/*[local-name()='text'][not(*)]")
+                narrative.InnerXml = narrative.InnerText
+            Next
+            xmlDoc.LoadXml(xmlDoc.OuterXml)
 
             ' Add the stylesheet reference.
             xmlDoc.InsertBefore(xmlDoc.CreateProcessingInstruction("xml-stylesheet", String.Format("type={0}text/xsl{1} href={2}{3}{4}", """"c, """"c, """"c, "CDA.xsl", """"c)), xmlDoc.DocumentElement)
@@ -147,8 +153,9 @@ Partial Public Class QDACreator
     ''' </summary>
     Private Sub SummaryReportingParameters(ByRef structureBody As POCD_MT000040StructuredBody, ByVal StartDt As String, ByVal EndDt As String)
         Dim StrucDoc_Value As String
-        ' Month names follow the current culture.
-        StrucDoc_Value = "<list><item>Reporting period: " & CDate(StartDt).ToString("dd MMMM yyyy") & " - " & CDate(EndDt).ToString("dd MMMM yyyy") & "</item></list>"
+        ' Month names follow the current culture. A value that is not a date, such as "", spaces or
+        ' "-", leaves its side of the period empty.
+        StrucDoc_Value = "<list><item>Reporting period: " & If(IsDate(StartDt), CDate(StartDt).ToString("dd MMMM yyyy"), "") & " - " & If(IsDate(EndDt), CDate(EndDt).ToString("dd MMMM yyyy"), "") & "</item></list>"
 
         structureBody.component(0).section.text = New StrucDocText
         ReDim structureBody.component(0).section.text.Text(0)

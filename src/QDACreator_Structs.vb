@@ -14,23 +14,23 @@ Partial Public Class QDACreator
             ' cannot read as a date throws InvalidCastException. The low and high times keep
             ' minutes, so 2014-03-05 14:30 becomes "201403051430". The reason observation's
             ' effectiveTime keeps seconds, so the same start becomes "20140305143000". Field
-            ' values go into the attributes exactly as given.
+            ' values are escaped by EncodeText.
             xmlBody = xmlBody & "<entry><act classCode=""ACT"" moodCode=""EVN"" negationInd=""true""><!-- Consolidation CDA: Procedure Activity Act template --><templateId root=""2.16.840.1.113883.10.20.22.4.12""/><templateId root=""2.16.840.1.113883.10.20.24.3.32""/><id root=""db734647-fc99-424c-a864-7e3cda82e703""/><code code=""" & _
-                invention.Code & """ codeSystem=""" & invention.CodeSystem & """ codeSystemName=""" & invention.CodeSystemName & _
-                """ displayName=""" & invention.Description & """ sdtc:valueSet=""" & invention.ValueSet & _
+                EncodeText(invention.Code) & """ codeSystem=""" & EncodeText(invention.CodeSystem) & """ codeSystemName=""" & EncodeText(invention.CodeSystemName) & _
+                """ displayName=""" & EncodeText(invention.Description) & """ sdtc:valueSet=""" & EncodeText(invention.ValueSet) & _
                 """/><statusCode code=""completed""/><effectiveTime><low value=""" & CDate(invention.StartDt).ToString("yyyyMMddHHmm") & _
                 """/><high value=""" & CDate(invention.EndDt).ToString("yyyyMMddHHmm") & _
                 """/></effectiveTime><entryRelationship typeCode=""RSON""><observation classCode=""OBS"" moodCode=""EVN""><templateId root=""2.16.840.1.113883.10.20.24.3.88""/><code code=""410666004"" codeSystem = ""2.16.840.1.113883.6.96"" displayName = ""reason"" codeSystemName=""SNOMED CT""/><statusCode code=""completed""/><effectiveTime value='" & _
-                CDate(invention.StartDt).ToString("yyyyMMddHHmmss") & "'/><value xsi:type=""CD"" code = """ & invention.ReasonCode & _
-                """ codeSystem = """ & invention.ReasonCodeSystem & """ codeSystemName = """ & invention.ReasonCodeSystemName & _
-                """ displayName=""" & invention.ReasonDisplayName & """/></observation></entryRelationship></act></entry>"
+                CDate(invention.StartDt).ToString("yyyyMMddHHmmss") & "'/><value xsi:type=""CD"" code = """ & EncodeText(invention.ReasonCode) & _
+                """ codeSystem = """ & EncodeText(invention.ReasonCodeSystem) & """ codeSystemName = """ & EncodeText(invention.ReasonCodeSystemName) & _
+                """ displayName=""" & EncodeText(invention.ReasonDisplayName) & """/></observation></entryRelationship></act></entry>"
         Else
             ' This has the same act, templates, id, code and effectiveTime as the not-performed
             ' form, but without negationInd or a reason. Edits to the shared part need to be made
             ' in both branches.
             xmlBody = xmlBody & "<entry><act classCode=""ACT"" moodCode=""EVN""><!-- Consolidation CDA: Procedure Activity Act template --><templateId root=""2.16.840.1.113883.10.20.22.4.12""/><templateId root=""2.16.840.1.113883.10.20.24.3.32""/><id root=""db734647-fc99-424c-a864-7e3cda82e703""/><code code=""" & _
-                invention.Code & """ codeSystem=""" & invention.CodeSystem & """ codeSystemName=""" & invention.CodeSystemName & _
-                """ displayName=""" & invention.Description & """ sdtc:valueSet=""" & invention.ValueSet & _
+                EncodeText(invention.Code) & """ codeSystem=""" & EncodeText(invention.CodeSystem) & """ codeSystemName=""" & EncodeText(invention.CodeSystemName) & _
+                """ displayName=""" & EncodeText(invention.Description) & """ sdtc:valueSet=""" & EncodeText(invention.ValueSet) & _
                 """/><statusCode code=""completed""/><effectiveTime><low value=""" & CDate(invention.StartDt).ToString("yyyyMMddHHmm") & _
                 """/><high value=""" & CDate(invention.EndDt).ToString("yyyyMMddHHmm") & _
                 """/></effectiveTime></act></entry>"

@@ -9,24 +9,29 @@ Public Class CatIIITests
     End Function
 
     Private Shared Function Measure(ByVal cms As Integer, ByVal secondObs As Boolean, ByVal rates As Decimal()) As QDACreator.QualityMeasureStats
-        Return New QDACreator.QualityMeasureStats With {.CMS_No = cms, .SecondObsPopulation = secondObs, .MeasureTitle = "Measure " & cms,
+        Return New QDACreator.QualityMeasureStats With {.CMS_No = cms, .SecondObsPopulation = secondObs, .MeasureTitle = "Measure " & cms & ": BMI < 25 & follow-up",
             .VersionNeutralIdentifier = "neutral-" & cms, .VersionSpecificIdentifier = "specific-" & cms, .VersionNumber = 2,
             .PerformanceRate = New ArrayList(rates), .PopulationCounts = New ArrayList From {
                 Population(QDACreator.ObservationPopulationInclusion.InitialPatientPopulation, 10),
                 Population(QDACreator.ObservationPopulationInclusion.Denominator, 8),
                 Population(QDACreator.ObservationPopulationInclusion.DenominatorExclusions, 2),
-                Population(QDACreator.ObservationPopulationInclusion.Numerator, 6)}}
+                Population(QDACreator.ObservationPopulationInclusion.Numerator, 6),
+                Population(QDACreator.ObservationPopulationInclusion.NumeratorExclusions, 1)}}
     End Function
 
     ''' <summary>Builds a report for the measures, with one additional provider.</summary>
     Private Shared Function Report(ByVal ParamArray measures As QDACreator.QualityMeasureStats()) As QDACreator
+        Return Report("2014-01-01", measures)
+    End Function
+
+    Private Shared Function Report(ByVal startDt As String, ByVal ParamArray measures As QDACreator.QualityMeasureStats()) As QDACreator
         Dim provider As New QDACreator.ProviderObjStruct With {.ProviderID = "35", .Name = "Dr. Alex Morgan"}
         provider.Phone1.Telephone = "555-555-0100"
         provider.Address.City = "Springfield"
         Dim admin As New QDACreator.AdminPersonObjStruct With {.Title = "MA", .FirstName = "Jordan", .LastName = "Reed"}
         Dim others As New ArrayList From {New QDACreator.ProviderObjStruct With {.ProviderID = "36", .Name = "Dr. Sam Lee"}}
         Dim creator As New QDACreator()
-        creator.GenerateCatIII("2014-01-01", "2014-12-31", New QDACreator.PatientObjStruct(), provider, admin, others, New ArrayList(measures))
+        creator.GenerateCatIII(startDt, "2014-12-31", New QDACreator.PatientObjStruct(), provider, admin, others, New ArrayList(measures))
         Return creator
     End Function
 
@@ -47,7 +52,9 @@ Public Class CatIIITests
     Sub SaveCDAWritesTheSummaryReportAsCdaXml()
         Dim saved As String = Path.Combine(NewWorkFolder(), "summary.xml")
         Dim creator As QDACreator = Report(Measure(123, False, {0.75D, 0.5D}), Measure(69, True, {0.25D}))
-        Assert.True(creator.SaveCDA(saved))
+        Dim result As Boolean
+        Assert.Empty(AnswerMessageBoxes(DialogResult.OK, Sub() result = creator.SaveCDA(saved)))
+        Assert.True(result)
         Dim ns As XmlNamespaceManager = Nothing
         Assert.Equal(2, Load(creator.OutputString(), ns).SelectNodes("//h:organizer", ns).Count)
         Dim doc As XmlDocument = Load(File.ReadAllText(saved, Text.Encoding.UTF8), ns)
@@ -65,9 +72,10 @@ Public Class CatIIITests
         Dim first As XmlNode = organizers(0)
         Assert.Equal({"DOC"}, Values(first, ns, "h:reference/h:externalDocument/@classCode"))
         Assert.Equal({"specific-123"}, Values(first, ns, "h:reference/h:externalDocument/h:id/@root"))
+        Assert.Equal("Measure 123: BMI < 25 & follow-up", first.SelectSingleNode("h:reference/h:externalDocument/h:text", ns).InnerText)
         Assert.Equal({"0.75", "0.5"}, Values(first, ns, "h:component/h:observation[h:templateId/@root='2.16.840.1.113883.10.20.27.3.25']/h:value/@value"))
-        Assert.Equal({"IPP", "DENOM", "DENEX", "NUMER"}, Values(first, ns, "h:component/h:observation[h:templateId/@root='2.16.840.1.113883.10.20.27.3.5']/h:value/@code"))
-        Assert.Equal({"277C26D8-4C7D-4C19-BCB2-E97FF84AA113", "9C30FAF2-EA1C-4F1C-99BA-7A0632E5D736", "A2DAF3DB-CEF6-4F26-8B8E-5EC3A8D956EF", "6163D23C-997B-48B0-BE9E-13A98F365DF6"},
+        Assert.Equal({"IPP", "DENOM", "DENEX", "NUMER", "NUMEX"}, Values(first, ns, "h:component/h:observation[h:templateId/@root='2.16.840.1.113883.10.20.27.3.5']/h:value/@code"))
+        Assert.Equal({"277C26D8-4C7D-4C19-BCB2-E97FF84AA113", "9C30FAF2-EA1C-4F1C-99BA-7A0632E5D736", "A2DAF3DB-CEF6-4F26-8B8E-5EC3A8D956EF", "6163D23C-997B-48B0-BE9E-13A98F365DF6", ""},
                      Values(first, ns, "h:component/h:observation[h:templateId/@root='2.16.840.1.113883.10.20.27.3.5']/h:reference/h:externalObservation/h:id/@root"))
         Dim denominator As XmlNode = first.SelectSingleNode("h:component/h:observation[h:value/@code='DENOM']", ns)
         Assert.Equal({"8"}, Values(denominator, ns, "h:entryRelationship[@typeCode='SUBJ']/h:observation/h:value/@value"))
@@ -83,19 +91,25 @@ Public Class CatIIITests
         Assert.Contains("Performance Rate- 2:50.0%", narrative)
         Assert.Contains("Performance Rate:25.00%", narrative)
         Assert.DoesNotContain("Performance Rate- 3", narrative)
+        Assert.Contains("Measure 69: BMI < 25 & follow-up", narrative)
+
+        ' Every report gets an id of its own, and a start date given as "-" leaves the low bound empty.
+        Dim other As XmlDocument = Load(Report("-", Measure(123, False, {0.5D})).OutputString(), ns)
+        Assert.NotEqual(Values(doc, ns, "/h:ClinicalDocument/h:id/@root"), Values(other, ns, "/h:ClinicalDocument/h:id/@root"))
+        Assert.Equal({"20141231"}, Values(other, ns, "//h:act/h:effectiveTime/*/@value"))
     End Sub
 
     <Fact>
     Sub LoadCDAReadsASavedReportBackAndRefusesAMissingFile()
         Dim saved As String = Path.Combine(NewWorkFolder(), "summary.xml")
-        Report(Measure(123, False, {0.75D})).SaveCDA(saved)
+        Assert.Empty(AnswerMessageBoxes(DialogResult.OK, Sub() Report(Measure(123, False, {0.75D})).SaveCDA(saved)))
         Dim loaded As New QDACreator()
         Assert.Equal("True", loaded.LoadCDA(saved))
         Dim ns As XmlNamespaceManager = Nothing
         Dim doc As XmlDocument = Load(loaded.OutputString(), ns)
         Assert.Equal({"20140101", "20141231"}, Values(doc, ns, "//h:act/h:effectiveTime/*/@value"))
         Assert.Equal({"0.75"}, Values(doc, ns, "//h:value[@xsi:type='REAL']/@value"))
-        Assert.Equal(4, doc.SelectNodes("//h:organizer/h:component/h:observation[h:value/@xsi:type='CD']", ns).Count)
+        Assert.Equal(5, doc.SelectNodes("//h:organizer/h:component/h:observation[h:value/@xsi:type='CD']", ns).Count)
         Assert.Contains("Reporting period: 01 January 2014 - 31 December 2014", doc.SelectSingleNode("//h:section[h:code/@code='55187-9']/h:text", ns).InnerText)
 
         Dim result As String = Nothing
@@ -111,8 +125,9 @@ Public Class CatIIITests
             Function(cms, secondObs) Values(Load(Report(Measure(cms, secondObs, {0.5D})).OutputString(), ns), ns, "//h:externalObservation/h:id/@root")
         Assert.NotEqual(ids(69, False), ids(69, True))
         Assert.Equal(ids(123, False), ids(123, True))
-        ' The rate refers to the numerator; CMS 50 has no denominator exclusion, so its id is empty.
-        Assert.Equal({"8A300BD2-3DB8-458D-B142-FE59B4711CC2", "6832D937-1A47-4C0B-A9D6-B29B66E92AA4", "6BDAD3A7-4EEB-4BAC-A2D6-DE51AA4DE608", "", "8A300BD2-3DB8-458D-B142-FE59B4711CC2"}, ids(50, False))
+        ' The rate refers to the numerator; CMS 50 has no denominator exclusion and no population
+        ' has a numerator exclusion id, so those ids are empty.
+        Assert.Equal({"8A300BD2-3DB8-458D-B142-FE59B4711CC2", "6832D937-1A47-4C0B-A9D6-B29B66E92AA4", "6BDAD3A7-4EEB-4BAC-A2D6-DE51AA4DE608", "", "8A300BD2-3DB8-458D-B142-FE59B4711CC2", ""}, ids(50, False))
         Assert.Throws(Of ApplicationException)(Sub() Report(Measure(999, False, {0.5D})))
     End Sub
 

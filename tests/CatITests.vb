@@ -14,7 +14,8 @@ Public Class CatITests
         GetType(QDACreator.ProcedureOrderStruct), GetType(QDACreator.ProcedurePerformedStruct), GetType(QDACreator.RiskCategoryStruct),
         GetType(QDACreator.MedicationAdministeredStruct), GetType(QDACreator.MedicationOrderStruct)}
 
-    ''' <summary>One data row of the kind, each text field holding its name and the kind's code.</summary>
+    ''' <summary>One data row of the kind, each text field holding its name and the kind's code; the
+    ''' description says what a clinician would write.</summary>
     Private Shared Function Row(ByVal kind As Type, ByVal notPerformed As Boolean) As Object
         Dim result As ValueType = CType(Activator.CreateInstance(kind), ValueType)
         For Each field In kind.GetFields()
@@ -25,6 +26,7 @@ Public Class CatITests
                 Case "RiskValue" : field.SetValue(result, 3)
                 Case "Value" : field.SetValue(result, "72.5")
                 Case "Code" : field.SetValue(result, "C-" & kind.Name)
+                Case "Description" : field.SetValue(result, "Diet & exercise, BMI < 25")
                 Case Else : If field.FieldType Is GetType(String) Then field.SetValue(result, field.Name)
             End Select
         Next
@@ -35,7 +37,8 @@ Public Class CatITests
         Dim person As New QDACreator.PatientObjStruct With {.PatientID = "P-" & firstName, .FirstName = firstName, .LastName = "Doe", .BirthTime = birthTime, .PreferedLanguage = "en"}
         person.Sex.Code = "F"
         person.Race = New QDACreator.RaceObjStruct With {.Code = "2106-3", .DisplayName = "White"}
-        Dim measure As New QDACreator.CatIQualityMeasureStats With {.MeasureTitle = "Measure 50", .VersionNeutralIdentifier = "neutral-50",
+        person.Address.Street1 = "Smith & Sons Court"
+        Dim measure As New QDACreator.CatIQualityMeasureStats With {.MeasureTitle = "Measure 50: BMI < 25 & follow-up", .VersionNeutralIdentifier = "neutral-50",
             .VersionSpecificIdentifier = "specific-50", .VersionNumber = 2, .PatientDataSection = New ArrayList(RowKinds.Select(Function(k) Row(k, notPerformed)).ToArray())}
         Return New QDACreator.CatIPatient With {.PatientObj = person, .QMList = New ArrayList From {measure}}
     End Function
@@ -43,13 +46,16 @@ Public Class CatITests
     <Fact>
     Sub GenerateCatIZipsOneDocumentPerPatientWithABirthTime()
         Dim folder As String = NewWorkFolder()
-        Dim patients As New ArrayList From {Patient("Ann", "1950-07-04", False), Patient("Bea", "1961-02-10", True), Patient("Cy", "", False)}
+        ' Two patients named Ann Doe, told apart by their ids.
+        Dim twin As QDACreator.CatIPatient = Patient("Ann", "1950-07-04", False)
+        twin.PatientObj.PatientID = "P-Ann-2"
+        Dim patients As New ArrayList From {Patient("Ann", "1950-07-04", False), Patient("Bea", "1961-02-10", True), Patient("Cy", "", False), twin}
         Using New SqlServerStandIn()
-            Call New QDACreator().GenerateCatI("2014-01-01", "2014-12-31", New QDACreator.ProviderObjStruct With {.ProviderID = "35"}, New QDACreator.AdminPersonObjStruct(), patients)
+            Assert.Empty(AnswerMessageBoxes(DialogResult.OK, Sub() Call New QDACreator().GenerateCatI("2014-01-01", "2014-12-31", New QDACreator.ProviderObjStruct With {.ProviderID = "35"}, New QDACreator.AdminPersonObjStruct(), patients)))
         End Using
         Dim zip As String = Assert.Single(Directory.GetFiles(Path.Combine(folder, "qrda_output", "compressed")))
         Using archive As ZipArchive = ZipFile.OpenRead(zip)
-            Assert.Equal({"Ann", "Bea"}, archive.Entries.Select(Function(e) e.Name.Substring(0, 3)).OrderBy(Function(n) n))
+            Assert.Equal({"Ann", "Ann", "Bea"}, archive.Entries.Select(Function(e) e.Name.Substring(0, 3)).OrderBy(Function(n) n))
             For Each entry In archive.Entries
                 Dim doc As New XmlDocument()
                 Using reader As New StreamReader(entry.Open(), Text.Encoding.UTF8)
@@ -69,6 +75,11 @@ Public Class CatITests
                 Assert.Equal(RowKinds.Length, data.SelectNodes("h:text//h:tbody/h:tr", ns).Count)
                 Assert.Equal(RowKinds.Length, data.SelectNodes("h:entry", ns).Count)
                 Assert.Equal("C-CommPatientToProvider", data.SelectSingleNode("h:entry[1]/*/h:code/@code", ns).Value)
+                Assert.Equal("Smith & Sons Court", doc.SelectSingleNode("//h:patientRole/h:addr/h:streetAddressLine", ns).InnerText)
+                Assert.Equal(RowKinds.Length, data.SelectNodes("h:text//h:td[.='Diet & exercise, BMI < 25']", ns).Count)
+                Assert.Equal("Diet & exercise, BMI < 25", data.SelectSingleNode("h:entry[1]/*/h:code/@displayName", ns).Value)
+                Assert.Equal("2.16.840.1.113883.10.20.24.3.96", data.SelectSingleNode("h:entry/*[h:templateId/@root='2.16.840.1.113883.10.20.24.3.14']/h:entryRelationship/*/h:templateId[2]/@root", ns).Value)
+                Assert.Equal("2.16.840.1.113883.6.1", data.SelectSingleNode("h:entry/*[h:templateId/@root='2.16.840.1.113883.10.20.24.3.55']/h:code/@codeSystem", ns).Value)
                 Assert.Equal("C-MedicationOrderStruct", data.SelectSingleNode("h:entry[last()]//h:manufacturedMaterial/h:code/@code", ns).Value)
                 Assert.Equal(If(ann, 0, 7), data.SelectNodes("h:entry/*[@negationInd='true']", ns).Count)
                 Assert.Equal(If(ann, 0, 7), data.SelectNodes("h:entry/*/h:entryRelationship[@typeCode='RSON']/h:observation/h:value[@code='ReasonCode']", ns).Count)
