@@ -1,7 +1,4 @@
-Imports dbhelper
 Imports CDAR2
-Imports CDAR2.CDADocument
-Imports CDAR2.CDAR2Validation
 
 
 Public Class Form1

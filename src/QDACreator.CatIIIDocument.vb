@@ -1,10 +1,8 @@
 Imports System
 Imports System.Xml.Serialization
 Imports CDAR2
-Imports melralin.solutions.chirowrite.swglobals
 Imports System.Data.SqlClient
 Imports System.Collections
-Imports Components.DBHelper
 
 Partial Public Class QDACreator
 

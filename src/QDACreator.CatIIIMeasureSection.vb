@@ -1,7 +1,5 @@
 Imports melralin.solutions.globals
 Imports melralin.solutions.globals.swglobals
-Imports melralin.solutions.chirowrite.dbhelper
-Imports melralin.solutions.chirowrite.qrdabuilder.qrdabuilder
 Imports System.Collections
 Imports System.Xml.XPath
 

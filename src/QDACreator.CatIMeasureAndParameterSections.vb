@@ -1,11 +1,8 @@
 Imports C1.C1Zip
 
 Imports CDA = CDAR2
-Imports datatypes = CDAR2.DT
 
-Imports swglobals.cda
 Imports System
-Imports swglobals
 
 
 

@@ -1,9 +1,6 @@
 Imports System.Data.OleDb
 Imports System.Data.SqlClient
-Imports swglobals
-Imports dbhelper
 Imports CDAR2
-Imports QRDALib
 Imports System.Xml.XPath
 Imports System.Web
 Imports System.Math

@@ -6,7 +6,6 @@ Imports System.Text
 Imports System.Text.RegularExpressions
 
 Imports System.IO
-Imports SmartQuality
 
 Imports C1.C1Zip
 Imports melralin.solutions.swdbhelper

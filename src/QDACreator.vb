@@ -1,7 +1,6 @@
 Imports System.ComponentModel
 Imports System.IO
 Imports System.Text
-Imports melralin.solutions.chirowrite.swglobals
 Imports System.Xml
 Imports System.Xml.Serialization
 Imports CDAr2
