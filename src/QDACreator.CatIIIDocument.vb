@@ -338,11 +338,9 @@ Partial Public Class QDACreator
         ' TypeCast ADXPcountryItem to ADXPcountry to access members
         CType(ADobj.Items(5), ADXPcountry).Text(0) = oProviderObj.Address.Country
 
-        Dim ADObjAdmin As New AD
-        ADObjAdmin = CType(ADobj.Clone, AD)
+        Dim ADObjAdmin As AD = CType(ADobj.Clone, AD)
 
-        Dim TELObjAdmin As New TEL
-        TELObjAdmin = CType(tel1.Clone, TEL)
+        Dim TELObjAdmin As TEL = CType(tel1.Clone, TEL)
 
         'Create the Root (This has changed per the NSF, this element is always US Realm)
         Dim codeCS As New CS
@@ -415,17 +413,14 @@ Partial Public Class QDACreator
         doc.author(0).assignedAuthor.id(0).extension = "1234567890"
 
         doc.author(0).assignedAuthor.addr = New AD(0) {}
-        doc.author(0).assignedAuthor.addr(0) = New AD
         doc.author(0).assignedAuthor.addr(0) = ADObjAdmin
 
         doc.author(0).assignedAuthor.telecom = New TEL(0) {}
-        doc.author(0).assignedAuthor.telecom(0) = New TEL
         doc.author(0).assignedAuthor.telecom(0) = TELObjAdmin
 
         'Setup the Person Object
         Dim PersonObj As New POCD_MT000040Person
         PersonObj.name = New PN(0) {}
-        PersonObj.name(0) = New PN
         PersonObj.name(0) = PNobj
 
         doc.author(0).assignedAuthor.Item = PersonObj
@@ -440,17 +435,14 @@ Partial Public Class QDACreator
 
         ' Setup the array
         doc.author(0).assignedAuthor.representedOrganization.name = New [ON](0) {}
-        doc.author(0).assignedAuthor.representedOrganization.name(0) = New [ON]
         doc.author(0).assignedAuthor.representedOrganization.name(0) = ONobj
 
         ' Setup the array
         doc.author(0).assignedAuthor.representedOrganization.telecom = New TEL(0) {}
-        doc.author(0).assignedAuthor.representedOrganization.telecom(0) = New TEL
         doc.author(0).assignedAuthor.representedOrganization.telecom(0) = tel1
 
         ' Setup the array
         doc.author(0).assignedAuthor.representedOrganization.addr = New AD(0) {}
-        doc.author(0).assignedAuthor.representedOrganization.addr(0) = New AD
         doc.author(0).assignedAuthor.representedOrganization.addr(0) = ADobj
 
 
@@ -466,11 +458,8 @@ Partial Public Class QDACreator
         ' only the extension tells them apart.
         doc.custodian.assignedCustodian.representedCustodianOrganization.id(0).root = "1.3.6.1.4.1.21367.2005.3.100"
         doc.custodian.assignedCustodian.representedCustodianOrganization.id(0).extension = "0002"
-        doc.custodian.assignedCustodian.representedCustodianOrganization.name = New [ON]
         doc.custodian.assignedCustodian.representedCustodianOrganization.name = CType(ONobj.Clone(), [ON])
-        doc.custodian.assignedCustodian.representedCustodianOrganization.telecom = New TEL
         doc.custodian.assignedCustodian.representedCustodianOrganization.telecom = CType(tel1.Clone(), TEL)
-        doc.custodian.assignedCustodian.representedCustodianOrganization.addr = New AD
         doc.custodian.assignedCustodian.representedCustodianOrganization.addr = CType(ADobj.Clone(), AD)
 
         ' Setup the legal Authenticator
@@ -486,14 +475,11 @@ Partial Public Class QDACreator
         Legalauthenticatorassignedentity.id = New II(0) {}
         Legalauthenticatorassignedentity.id(0) = New II()
         Legalauthenticatorassignedentity.addr = New AD(0) {}
-        Legalauthenticatorassignedentity.addr(0) = New AD
         Legalauthenticatorassignedentity.addr(0) = CType(ADobj.Clone(), AD)
         Legalauthenticatorassignedentity.telecom = New TEL(0) {}
-        Legalauthenticatorassignedentity.telecom(0) = New TEL
         Legalauthenticatorassignedentity.telecom(0) = CType(tel1.Clone(), TEL)
         Legalauthenticatorassignedentity.assignedPerson = New POCD_MT000040Person
         Legalauthenticatorassignedentity.assignedPerson.name = New PN(0) {}
-        Legalauthenticatorassignedentity.assignedPerson.name(0) = New PN()
         Legalauthenticatorassignedentity.assignedPerson.name(0) = CType(PNobj.Clone(), PN)
         Legalauthenticatorassignedentity.representedOrganization = New POCD_MT000040Organization
         Legalauthenticatorassignedentity.representedOrganization.id = New II(0) {}
@@ -501,13 +487,10 @@ Partial Public Class QDACreator
         Legalauthenticatorassignedentity.representedOrganization.id(0).root = "1.3.6.1.4.1.21367.2005.3.100"
         Legalauthenticatorassignedentity.representedOrganization.id(0).extension = "0001"
         Legalauthenticatorassignedentity.representedOrganization.name = New [ON](0) {}
-        Legalauthenticatorassignedentity.representedOrganization.name(0) = New [ON]()
         Legalauthenticatorassignedentity.representedOrganization.name(0) = CType(ONobj.Clone(), [ON])
         Legalauthenticatorassignedentity.representedOrganization.addr = New AD(0) {}
-        Legalauthenticatorassignedentity.representedOrganization.addr(0) = New AD
         Legalauthenticatorassignedentity.representedOrganization.addr(0) = CType(ADobj.Clone(), AD)
         Legalauthenticatorassignedentity.representedOrganization.telecom = New TEL(0) {}
-        Legalauthenticatorassignedentity.representedOrganization.telecom(0) = New TEL()
         Legalauthenticatorassignedentity.representedOrganization.telecom(0) = CType(tel1.Clone(), TEL)
         doc.legalAuthenticator.assignedEntity = Legalauthenticatorassignedentity
 
@@ -563,16 +546,13 @@ Partial Public Class QDACreator
         ProviderAssignedEntity.id(0).extension = oProviderObj.ProviderID
 
         ProviderAssignedEntity.addr = New AD(0) {}
-        ProviderAssignedEntity.addr(0) = New AD
         ProviderAssignedEntity.addr(0) = CType(ADobj.Clone(), AD)
 
         ProviderAssignedEntity.telecom = New TEL(0) {}
-        ProviderAssignedEntity.telecom(0) = New TEL
         ProviderAssignedEntity.telecom(0) = CType(tel1.Clone(), TEL)
 
         ProviderAssignedEntity.assignedPerson = New POCD_MT000040Person
         ProviderAssignedEntity.assignedPerson.name = New PN(0) {}
-        ProviderAssignedEntity.assignedPerson.name(0) = New PN
         ProviderAssignedEntity.assignedPerson.name(0) = CType(PNobj.Clone(), PN)
         ProviderAssignedEntity.representedOrganization = New POCD_MT000040Organization
         ProviderAssignedEntity.representedOrganization.id = New II(0) {}
@@ -580,13 +560,10 @@ Partial Public Class QDACreator
         ProviderAssignedEntity.representedOrganization.id(0).root = "1.3.6.1.4.1.21367.2005.3.100"
         ProviderAssignedEntity.representedOrganization.id(0).extension = "0001"
         ProviderAssignedEntity.representedOrganization.name = New [ON](0) {}
-        ProviderAssignedEntity.representedOrganization.name(0) = New [ON]
         ProviderAssignedEntity.representedOrganization.name(0) = CType(ONobj.Clone(), [ON])
         ProviderAssignedEntity.representedOrganization.telecom = New TEL(0) {}
-        ProviderAssignedEntity.representedOrganization.telecom(0) = New TEL
         ProviderAssignedEntity.representedOrganization.telecom(0) = CType(tel1.Clone(), TEL)
         ProviderAssignedEntity.representedOrganization.addr = New AD(0) {}
-        ProviderAssignedEntity.representedOrganization.addr(0) = New AD()
         ProviderAssignedEntity.representedOrganization.addr(0) = CType(ADobj.Clone(), AD)
 
         doc.documentationOf(0).serviceEvent.performer = New POCD_MT000040Performer1(0) {}
@@ -595,7 +572,6 @@ Partial Public Class QDACreator
         doc.documentationOf(0).serviceEvent.performer(0).functionCode.code = "PP"
         doc.documentationOf(0).serviceEvent.performer(0).functionCode.codeSystem = "2.16.840.1.113883.12.443"
         doc.documentationOf(0).serviceEvent.performer(0).functionCode.displayName = "Primary Care Provider"
-        doc.documentationOf(0).serviceEvent.performer(0).assignedEntity = New POCD_MT000040AssignedEntity()
         doc.documentationOf(0).serviceEvent.performer(0).assignedEntity = ProviderAssignedEntity
 
         ' Additional performers are added only when bProviderInfo is set and the list has entries.
@@ -641,7 +617,6 @@ Partial Public Class QDACreator
                     PrevProviderAssignedEntity.addr(0) = CType(ADobj.Clone(), AD)
 
                     PrevProviderAssignedEntity.telecom = New TEL(0) {}
-                    PrevProviderAssignedEntity.telecom(0) = New TEL
                     PrevProviderAssignedEntity.telecom(0) = CType(tel1.Clone(), TEL)
 
                     PrevProviderAssignedEntity.assignedPerson = New POCD_MT000040Person
@@ -659,19 +634,15 @@ Partial Public Class QDACreator
                     PrevONobj2.Text = New String(0) {}
                     PrevONobj2.Text(0) = iPerformer.Name
                     PrevProviderAssignedEntity.representedOrganization.name = New [ON](0) {}
-                    PrevProviderAssignedEntity.representedOrganization.name(0) = New [ON]
                     PrevProviderAssignedEntity.representedOrganization.name(0) = CType(PrevONobj2.Clone(), [ON])
                     PrevProviderAssignedEntity.representedOrganization.telecom = New TEL(0) {}
-                    PrevProviderAssignedEntity.representedOrganization.telecom(0) = New TEL
                     PrevProviderAssignedEntity.representedOrganization.telecom(0) = CType(tel1.Clone(), TEL)
                     PrevProviderAssignedEntity.representedOrganization.addr = New AD(0) {}
-                    PrevProviderAssignedEntity.representedOrganization.addr(0) = New AD()
                     PrevProviderAssignedEntity.representedOrganization.addr(0) = CType(ADobj.Clone(), AD)
 
                     ' Additional performers get no functionCode, unlike the primary performer,
                     ' which is marked PP.
                     Me.doc.documentationOf(0).serviceEvent.performer(iIndex) = New POCD_MT000040Performer1()
-                    Me.doc.documentationOf(0).serviceEvent.performer(iIndex).assignedEntity = New POCD_MT000040AssignedEntity()
 
 
                     Me.doc.documentationOf(0).serviceEvent.performer(iIndex).assignedEntity = PrevProviderAssignedEntity
@@ -749,7 +720,6 @@ Partial Public Class QDACreator
         'Create the observation
         Dim obs As New POCD_MT000040Observation
         obs.classCode = "OBS"
-        obs.moodCode = Nothing
         obs.moodCode = x_ActMoodDocumentObservation.EVN
         obs.templateId = New II(1) {}
         obs.templateId(0) = New II
@@ -773,7 +743,6 @@ Partial Public Class QDACreator
             ' The count is written as decimal text, so 42 becomes "42". Negative counts are not
             ' rejected here.
             AggCount.value = value.ToString
-            obs.value(0) = New INT
             obs.value(0) = AggCount
 
             'method code
@@ -785,7 +754,6 @@ Partial Public Class QDACreator
 
             ' Setup the array
             obs.methodCode = New CE(0) {}
-            obs.methodCode(0) = New CE
             obs.methodCode(0) = MethodCode
 
             ' A reference range is added only for positive ObsRangeValue. With 0 or a negative
@@ -796,11 +764,9 @@ Partial Public Class QDACreator
                 RefRange.observationRange = New POCD_MT000040ObservationRange()
                 Dim ObservationRange As New INT
                 ObservationRange.value = ObsRangeValue.ToString
-                RefRange.observationRange.value = New INT()
                 RefRange.observationRange.value = ObservationRange
                 ' Setup the array
                 obs.referenceRange = New POCD_MT000040ReferenceRange(0) {}
-                obs.referenceRange(0) = New POCD_MT000040ReferenceRange
                 obs.referenceRange(0) = RefRange
             End If
 

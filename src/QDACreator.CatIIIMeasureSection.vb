@@ -89,7 +89,6 @@ Partial Public Class QDACreator
             ' The entry itself is assigned further down.
             ReDim Preserve structureBody.component(1).section.entry(x)
             Dim objOrganizer As New POCD_MT000040Organizer
-            objOrganizer.classCode = New x_ActClassDocumentEntryOrganizer()
             objOrganizer.classCode = x_ActClassDocumentEntryOrganizer.CLUSTER
             objOrganizer.moodCode = "EVN"
             ' The organizer carries three template ids. The array is sized to exactly three (upper
@@ -111,7 +110,6 @@ Partial Public Class QDACreator
             ' version-specific identifier and title.
             objOrganizer.reference = New POCD_MT000040Reference(0) {}
             objOrganizer.reference(0) = New POCD_MT000040Reference
-            objOrganizer.reference(0).typeCode = New x_ActRelationshipExternalReference()
             objOrganizer.reference(0).typeCode = x_ActRelationshipExternalReference.REFR
             Dim objExtDoc As New POCD_MT000040ExternalDocument
             objExtDoc.classCode = "#ExternalDocFixMe#"
@@ -130,7 +128,6 @@ Partial Public Class QDACreator
             objExtDoc.text = New ED
             objExtDoc.text.Text = New String(0) {}
             objExtDoc.text.Text(0) = sQMTitle
-            objOrganizer.reference(0).Item = New Object
             objOrganizer.reference(0).Item = objExtDoc
             ' This starts with one slot. The ReDim Preserve calls below resize it to i + 1 before
             ' each assignment.
@@ -174,7 +171,6 @@ Partial Public Class QDACreator
 
                 Dim objObservation As New POCD_MT000040Observation
                 objObservation.classCode = "OBS"
-                objObservation.moodCode = New x_ActMoodDocumentObservation()
                 objObservation.moodCode = x_ActMoodDocumentObservation.EVN
                 ' The array is sized for two template ids, but only index 0 is filled here.
                 objObservation.templateId = New II(1) {}
@@ -210,7 +206,6 @@ Partial Public Class QDACreator
                 ' Nothing.
                 objObservation.entryRelationship = New POCD_MT000040EntryRelationship(15) {}
                 objObservation.entryRelationship(z) = New POCD_MT000040EntryRelationship
-                objObservation.entryRelationship(z).typeCode = New x_ActRelationshipEntryRelationship()
                 ' Only the aggregate count uses SUBJ with inversionInd set. Every supplemental
                 ' breakdown after it uses COMP.
                 objObservation.entryRelationship(z).typeCode = x_ActRelationshipEntryRelationship.SUBJ
@@ -221,7 +216,6 @@ Partial Public Class QDACreator
                 AddAggregateCount(objObservation.entryRelationship(z).Item, oPopCounts.PopulationCount, 0)
                 z = z + 1
                 objObservation.entryRelationship(z) = New POCD_MT000040EntryRelationship
-                objObservation.entryRelationship(z).typeCode = New x_ActRelationshipEntryRelationship()
                 objObservation.entryRelationship(z).typeCode = x_ActRelationshipEntryRelationship.COMP
                 objObservation.entryRelationship(z).Item = New Object
                 ' Sex is passed as a code plus display name. The codes used are "M", "F" and "UN",
@@ -229,19 +223,16 @@ Partial Public Class QDACreator
                 AddSexSupplementalData(objObservation.entryRelationship(z).Item, "M", "Male", oPopCounts.GenderMale)
                 z = z + 1
                 objObservation.entryRelationship(z) = New POCD_MT000040EntryRelationship
-                objObservation.entryRelationship(z).typeCode = New x_ActRelationshipEntryRelationship()
                 objObservation.entryRelationship(z).typeCode = x_ActRelationshipEntryRelationship.COMP
                 objObservation.entryRelationship(z).Item = New Object
                 AddSexSupplementalData(objObservation.entryRelationship(z).Item, "F", "Female", oPopCounts.GenderFemale)
                 z = z + 1
                 objObservation.entryRelationship(z) = New POCD_MT000040EntryRelationship
-                objObservation.entryRelationship(z).typeCode = New x_ActRelationshipEntryRelationship()
                 objObservation.entryRelationship(z).typeCode = x_ActRelationshipEntryRelationship.COMP
                 objObservation.entryRelationship(z).Item = New Object
                 AddSexSupplementalData(objObservation.entryRelationship(z).Item, "UN", "Undifferentiated", oPopCounts.GenderUndifferentiated)
                 z = z + 1
                 objObservation.entryRelationship(z) = New POCD_MT000040EntryRelationship
-                objObservation.entryRelationship(z).typeCode = New x_ActRelationshipEntryRelationship()
                 objObservation.entryRelationship(z).typeCode = x_ActRelationshipEntryRelationship.COMP
                 objObservation.entryRelationship(z).Item = New Object
                 ' Ethnicity codes are looked up by display name, so the text passed must match
@@ -249,13 +240,11 @@ Partial Public Class QDACreator
                 AddEthnicitySupplementalData(objObservation.entryRelationship(z).Item, swglobals.getEthnicCode("Not Hispanic or Latino"), "Not Hispanic or Latino", oPopCounts.EthnicityNotHispanic)
                 z = z + 1
                 objObservation.entryRelationship(z) = New POCD_MT000040EntryRelationship
-                objObservation.entryRelationship(z).typeCode = New x_ActRelationshipEntryRelationship()
                 objObservation.entryRelationship(z).typeCode = x_ActRelationshipEntryRelationship.COMP
                 objObservation.entryRelationship(z).Item = New Object
                 AddEthnicitySupplementalData(objObservation.entryRelationship(z).Item, swglobals.getEthnicCode("Hispanic or Latino"), "Hispanic or Latino", oPopCounts.EthnicityHispanic)
                 z = z + 1
                 objObservation.entryRelationship(z) = New POCD_MT000040EntryRelationship
-                objObservation.entryRelationship(z).typeCode = New x_ActRelationshipEntryRelationship()
                 objObservation.entryRelationship(z).typeCode = x_ActRelationshipEntryRelationship.COMP
                 objObservation.entryRelationship(z).Item = New Object
                 ' Race entries are written in this fixed order: Asian, American Indian or Alaska
@@ -264,31 +253,26 @@ Partial Public Class QDACreator
                 AddRaceSupplementalData(objObservation.entryRelationship(z).Item, swglobals.getRaceCode("Asian"), "Asian", oPopCounts.RaceAsian)
                 z = z + 1
                 objObservation.entryRelationship(z) = New POCD_MT000040EntryRelationship
-                objObservation.entryRelationship(z).typeCode = New x_ActRelationshipEntryRelationship()
                 objObservation.entryRelationship(z).typeCode = x_ActRelationshipEntryRelationship.COMP
                 objObservation.entryRelationship(z).Item = New Object
                 AddRaceSupplementalData(objObservation.entryRelationship(z).Item, swglobals.getRaceCode("American Indian or Alaska Native"), "American Indian or Alaska Native", oPopCounts.RaceAmericanIndian)
                 z = z + 1
                 objObservation.entryRelationship(z) = New POCD_MT000040EntryRelationship
-                objObservation.entryRelationship(z).typeCode = New x_ActRelationshipEntryRelationship()
                 objObservation.entryRelationship(z).typeCode = x_ActRelationshipEntryRelationship.COMP
                 objObservation.entryRelationship(z).Item = New Object
                 AddRaceSupplementalData(objObservation.entryRelationship(z).Item, swglobals.getRaceCode("Black or African American"), "Black or African American", oPopCounts.RaceBlack)
                 z = z + 1
                 objObservation.entryRelationship(z) = New POCD_MT000040EntryRelationship
-                objObservation.entryRelationship(z).typeCode = New x_ActRelationshipEntryRelationship()
                 objObservation.entryRelationship(z).typeCode = x_ActRelationshipEntryRelationship.COMP
                 objObservation.entryRelationship(z).Item = New Object
                 AddRaceSupplementalData(objObservation.entryRelationship(z).Item, swglobals.getRaceCode("Native Hawaiian or Other Pacific Islander"), "Native Hawaiian or Other Pacific Islander", oPopCounts.RaceHawaiian)
                 z = z + 1
                 objObservation.entryRelationship(z) = New POCD_MT000040EntryRelationship
-                objObservation.entryRelationship(z).typeCode = New x_ActRelationshipEntryRelationship()
                 objObservation.entryRelationship(z).typeCode = x_ActRelationshipEntryRelationship.COMP
                 objObservation.entryRelationship(z).Item = New Object
                 AddRaceSupplementalData(objObservation.entryRelationship(z).Item, swglobals.getRaceCode("White"), "White", oPopCounts.RaceWhite)
                 z = z + 1
                 objObservation.entryRelationship(z) = New POCD_MT000040EntryRelationship
-                objObservation.entryRelationship(z).typeCode = New x_ActRelationshipEntryRelationship()
                 objObservation.entryRelationship(z).typeCode = x_ActRelationshipEntryRelationship.COMP
                 objObservation.entryRelationship(z).Item = New Object
                 ' Other Race appears only in the structured entries. The narrative list above has
@@ -300,7 +284,6 @@ Partial Public Class QDACreator
                 ' differ.
                 For Each oPayer As PayerStruct In oPopCounts.PayersList
                     objObservation.entryRelationship(z) = New POCD_MT000040EntryRelationship
-                    objObservation.entryRelationship(z).typeCode = New x_ActRelationshipEntryRelationship()
                     objObservation.entryRelationship(z).typeCode = x_ActRelationshipEntryRelationship.COMP
                     objObservation.entryRelationship(z).Item = New Object
                     AddPayerSupplementalData(objObservation.entryRelationship(z).Item, oPayer.PayerCode, oPayer.PayerDescription, oPayer.CountValue)
@@ -309,7 +292,6 @@ Partial Public Class QDACreator
 
                 objObservation.reference = New POCD_MT000040Reference(0) {}
                 objObservation.reference(0) = New POCD_MT000040Reference
-                objObservation.reference(0).typeCode = New x_ActRelationshipExternalReference()
                 objObservation.reference(0).typeCode = x_ActRelationshipExternalReference.REFR
                 Dim objExtObs As New POCD_MT000040ExternalObservation
                 objExtObs.classCode = "OBS"
@@ -319,13 +301,11 @@ Partial Public Class QDACreator
                 ' This id links the observation to the matching population in the referenced
                 ' measure.
                 objExtObs.id(0).root = sObsRef
-                objObservation.reference(0).Item = New Object
                 objObservation.reference(0).Item = objExtObs
                 ' The observation is appended after the components already present, using the same
                 ' running index i as the rate components.
                 ReDim Preserve objOrganizer.component(i)
                 objOrganizer.component(i) = New POCD_MT000040Component4
-                objOrganizer.component(i).Item = New Object
                 objOrganizer.component(i).Item = objObservation
                 i = i + 1
             Next
@@ -333,9 +313,7 @@ Partial Public Class QDACreator
             ' appear as entries in the same order as QMStatsList.
             ReDim Preserve structureBody.component(1).section.entry(x)
             structureBody.component(1).section.entry(x) = New POCD_MT000040Entry
-            structureBody.component(1).section.entry(x).typeCode = New x_ActRelationshipEntry()
             structureBody.component(1).section.entry(x).typeCode = x_ActRelationshipEntry.COMP
-            structureBody.component(1).section.entry(x).Item = New Object
             structureBody.component(1).section.entry(x).Item = objOrganizer
             x = x + 1
 

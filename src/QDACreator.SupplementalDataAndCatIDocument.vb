@@ -46,7 +46,6 @@ Partial Public Class QDACreator
         postalCodeComponent.value = New ANY(0) {}
         Dim PostalCodeValue As New ST
         PostalCodeValue.Text = New String() {ZipCode}
-        postalCodeComponent.value(0) = New ST
         postalCodeComponent.value(0) = PostalCodeValue ' the textual value
 
         ' now the aggregate count entry relationship
@@ -110,7 +109,6 @@ Partial Public Class QDACreator
         methodCodeCE.codeSystemName = "ObservationMethod"
 
         cvmComponent.methodCode = New CE(0) {}
-        cvmComponent.methodCode(0) = New CE
         cvmComponent.methodCode(0) = methodCodeCE
 
         ' Now the external discription of the numerator population.
@@ -123,7 +121,6 @@ Partial Public Class QDACreator
         exobs.id = New II(0) {}
         exobs.id(0) = New II
         exobs.id(0).root = externObsRef
-        cvmComponent.reference(0).Item = New Object
         cvmComponent.reference(0).Item = exobs
 
         ' The reference range is added only for a positive range value. Zero or a negative value
@@ -133,11 +130,9 @@ Partial Public Class QDACreator
             cvmReferenceRange1.observationRange = New POCD_MT000040ObservationRange
             Dim referenceValueInt As New INT
             referenceValueInt.value = ObsRangeValue.ToString
-            cvmReferenceRange1.observationRange.value = New INT
             cvmReferenceRange1.observationRange.value = referenceValueInt
 
             cvmComponent.referenceRange = New POCD_MT000040ReferenceRange(0) {}
-            cvmComponent.referenceRange(0) = New POCD_MT000040ReferenceRange
             cvmComponent.referenceRange(0) = cvmReferenceRange1
         End If
 
@@ -430,7 +425,6 @@ Partial Public Class QDACreator
         exObs.code.displayName = "Numerator"
         exObs.code.codeSystem = "2.16.840.1.113883.5.1063"
         exObs.code.codeSystemName = "ObservationValue"
-        prComponent.reference(0).Item = New Object
         prComponent.reference(0).Item = exObs
         component = prComponent
 

@@ -162,9 +162,7 @@ Partial Public Class QDACreator
 
         ReDim structureBody.component(0).section.entry(0)
         Dim sectionEncountersDiagnosisEntries As New POCD_MT000040Act
-        sectionEncountersDiagnosisEntries.classCode = New Enumerations.x_ActClassDocumentEntryAct
         sectionEncountersDiagnosisEntries.classCode = Enumerations.x_ActClassDocumentEntryAct.ACT
-        sectionEncountersDiagnosisEntries.moodCode = New Enumerations.x_DocumentActMood
         sectionEncountersDiagnosisEntries.moodCode = Enumerations.x_DocumentActMood.EVN
         ReDim sectionEncountersDiagnosisEntries.templateId(1)
         sectionEncountersDiagnosisEntries.templateId(0) = New CDAr2.II()
@@ -205,18 +203,13 @@ Partial Public Class QDACreator
         ' ItemsElementName runs parallel to Items and tells the serializer which element to
         ' write for each slot, so index 0 must stay low and index 1 must stay high.
         ReDim period.ItemsElementName(1)
-        period.ItemsElementName(0) = New ItemsChoiceType2()
         period.ItemsElementName(0) = ItemsChoiceType2.IVXB_low
-        period.ItemsElementName(1) = New ItemsChoiceType2()
         period.ItemsElementName(1) = ItemsChoiceType2.IVXB_high
 
-        sectionEncountersDiagnosisEntries.effectiveTime = New CDAr2.IVL_TS()
         sectionEncountersDiagnosisEntries.effectiveTime = period
 
         structureBody.component(0).section.entry(0) = New POCD_MT000040Entry
-        structureBody.component(0).section.entry(0).typeCode = New Enumerations.x_ActRelationshipEntry
         structureBody.component(0).section.entry(0).typeCode = Enumerations.x_ActRelationshipEntry.COMP
-        structureBody.component(0).section.entry(0).Item = New Object
         structureBody.component(0).section.entry(0).Item = sectionEncountersDiagnosisEntries
 
     End Sub
