@@ -580,13 +580,13 @@ Partial Public Class QDACreator
             If aAdditionalProviders.Count > 0 Then
 
                 Dim num As Integer = aAdditionalProviders.Count
-                Dim ctpd = Me.doc.documentationOf(0).serviceEvent
+                Dim serviceEvent = Me.doc.documentationOf(0).serviceEvent
 
-                ' ctpd points at the same serviceEvent as doc, so the resized array stays on the
+                ' serviceEvent is the document's own object, so the resized array stays on the
                 ' document. ReDim Preserve to num gives num + 1 slots and keeps the primary
                 ' provider in slot 0; for example, 3 additional providers give performer(0)
                 ' through performer(3).
-                ReDim Preserve ctpd.performer(num)
+                ReDim Preserve serviceEvent.performer(num)
                 Dim iPerformer As New ProviderObjStruct
                 Dim iIndex As Integer = 0
                 For Each oProv As Object In aAdditionalProviders

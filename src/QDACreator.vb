@@ -161,21 +161,21 @@ Partial Public Class QDACreator
         structureBody.component(0).section.text.Text(0) = StrucDoc_Value
 
         ReDim structureBody.component(0).section.entry(0)
-        Dim sectionEncountersDiagnosisEntries As New POCD_MT000040Act
-        sectionEncountersDiagnosisEntries.classCode = Enumerations.x_ActClassDocumentEntryAct.ACT
-        sectionEncountersDiagnosisEntries.moodCode = Enumerations.x_DocumentActMood.EVN
-        ReDim sectionEncountersDiagnosisEntries.templateId(1)
-        sectionEncountersDiagnosisEntries.templateId(0) = New CDAr2.II()
-        sectionEncountersDiagnosisEntries.templateId(0).root = "2.16.840.1.113883.10.20.17.3.8"
-        sectionEncountersDiagnosisEntries.templateId(1) = New CDAr2.II()
-        sectionEncountersDiagnosisEntries.templateId(1).root = "2.16.840.1.113883.10.20.27.3.23"
-        ReDim sectionEncountersDiagnosisEntries.id(0)
-        sectionEncountersDiagnosisEntries.id(0) = New CDAr2.II()
-        sectionEncountersDiagnosisEntries.id(0).root = "55a43e20-6463-46eb-81c3-9a3a1ad41225"
-        sectionEncountersDiagnosisEntries.code = New CD()
-        sectionEncountersDiagnosisEntries.code.code = "252116004"
-        sectionEncountersDiagnosisEntries.code.displayName = "Observation Parameters"
-        sectionEncountersDiagnosisEntries.code.codeSystem = "2.16.840.1.113883.6.96"
+        Dim reportingParametersAct As New POCD_MT000040Act
+        reportingParametersAct.classCode = Enumerations.x_ActClassDocumentEntryAct.ACT
+        reportingParametersAct.moodCode = Enumerations.x_DocumentActMood.EVN
+        ReDim reportingParametersAct.templateId(1)
+        reportingParametersAct.templateId(0) = New CDAr2.II()
+        reportingParametersAct.templateId(0).root = "2.16.840.1.113883.10.20.17.3.8"
+        reportingParametersAct.templateId(1) = New CDAr2.II()
+        reportingParametersAct.templateId(1).root = "2.16.840.1.113883.10.20.27.3.23"
+        ReDim reportingParametersAct.id(0)
+        reportingParametersAct.id(0) = New CDAr2.II()
+        reportingParametersAct.id(0).root = "55a43e20-6463-46eb-81c3-9a3a1ad41225"
+        reportingParametersAct.code = New CD()
+        reportingParametersAct.code.code = "252116004"
+        reportingParametersAct.code.displayName = "Observation Parameters"
+        reportingParametersAct.code.codeSystem = "2.16.840.1.113883.6.96"
 
         Dim period As New IVL_TS
         ReDim period.Items(1)
@@ -206,11 +206,11 @@ Partial Public Class QDACreator
         period.ItemsElementName(0) = ItemsChoiceType2.IVXB_low
         period.ItemsElementName(1) = ItemsChoiceType2.IVXB_high
 
-        sectionEncountersDiagnosisEntries.effectiveTime = period
+        reportingParametersAct.effectiveTime = period
 
         structureBody.component(0).section.entry(0) = New POCD_MT000040Entry
         structureBody.component(0).section.entry(0).typeCode = Enumerations.x_ActRelationshipEntry.COMP
-        structureBody.component(0).section.entry(0).Item = sectionEncountersDiagnosisEntries
+        structureBody.component(0).section.entry(0).Item = reportingParametersAct
 
     End Sub
 #End Region

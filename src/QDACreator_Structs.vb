@@ -5,7 +5,7 @@ Partial Public Class QDACreator
     ''' grows. The choice of form comes from bNotPerformed; the NotPerformed field of the struct is
     ''' not read here.
     ''' </summary>
-    Private Sub AddInterventionPerformed(ByRef xmlBody As String, invention As InterventionPerformedStruct, bNotPerformed As Boolean)
+    Private Sub AddInterventionPerformed(ByRef xmlBody As String, intervention As InterventionPerformedStruct, bNotPerformed As Boolean)
         ' The not-performed form sets negationInd="true" and adds an entryRelationship of type
         ' RSON that carries the reason coded by the Reason* fields. The performed form has
         ' neither, so its Reason* fields are ignored.
@@ -16,23 +16,23 @@ Partial Public Class QDACreator
             ' effectiveTime keeps seconds, so the same start becomes "20140305143000". Field
             ' values are escaped by EncodeText.
             xmlBody = xmlBody & "<entry><act classCode=""ACT"" moodCode=""EVN"" negationInd=""true""><!-- Consolidation CDA: Procedure Activity Act template --><templateId root=""2.16.840.1.113883.10.20.22.4.12""/><templateId root=""2.16.840.1.113883.10.20.24.3.32""/><id root=""db734647-fc99-424c-a864-7e3cda82e703""/><code code=""" & _
-                EncodeText(invention.Code) & """ codeSystem=""" & EncodeText(invention.CodeSystem) & """ codeSystemName=""" & EncodeText(invention.CodeSystemName) & _
-                """ displayName=""" & EncodeText(invention.Description) & """ sdtc:valueSet=""" & EncodeText(invention.ValueSet) & _
-                """/><statusCode code=""completed""/><effectiveTime><low value=""" & CDate(invention.StartDt).ToString("yyyyMMddHHmm") & _
-                """/><high value=""" & CDate(invention.EndDt).ToString("yyyyMMddHHmm") & _
+                EncodeText(intervention.Code) & """ codeSystem=""" & EncodeText(intervention.CodeSystem) & """ codeSystemName=""" & EncodeText(intervention.CodeSystemName) & _
+                """ displayName=""" & EncodeText(intervention.Description) & """ sdtc:valueSet=""" & EncodeText(intervention.ValueSet) & _
+                """/><statusCode code=""completed""/><effectiveTime><low value=""" & CDate(intervention.StartDt).ToString("yyyyMMddHHmm") & _
+                """/><high value=""" & CDate(intervention.EndDt).ToString("yyyyMMddHHmm") & _
                 """/></effectiveTime><entryRelationship typeCode=""RSON""><observation classCode=""OBS"" moodCode=""EVN""><templateId root=""2.16.840.1.113883.10.20.24.3.88""/><code code=""410666004"" codeSystem = ""2.16.840.1.113883.6.96"" displayName = ""reason"" codeSystemName=""SNOMED CT""/><statusCode code=""completed""/><effectiveTime value='" & _
-                CDate(invention.StartDt).ToString("yyyyMMddHHmmss") & "'/><value xsi:type=""CD"" code = """ & EncodeText(invention.ReasonCode) & _
-                """ codeSystem = """ & EncodeText(invention.ReasonCodeSystem) & """ codeSystemName = """ & EncodeText(invention.ReasonCodeSystemName) & _
-                """ displayName=""" & EncodeText(invention.ReasonDisplayName) & """/></observation></entryRelationship></act></entry>"
+                CDate(intervention.StartDt).ToString("yyyyMMddHHmmss") & "'/><value xsi:type=""CD"" code = """ & EncodeText(intervention.ReasonCode) & _
+                """ codeSystem = """ & EncodeText(intervention.ReasonCodeSystem) & """ codeSystemName = """ & EncodeText(intervention.ReasonCodeSystemName) & _
+                """ displayName=""" & EncodeText(intervention.ReasonDisplayName) & """/></observation></entryRelationship></act></entry>"
         Else
             ' This has the same act, templates, id, code and effectiveTime as the not-performed
             ' form, but without negationInd or a reason. Edits to the shared part need to be made
             ' in both branches.
             xmlBody = xmlBody & "<entry><act classCode=""ACT"" moodCode=""EVN""><!-- Consolidation CDA: Procedure Activity Act template --><templateId root=""2.16.840.1.113883.10.20.22.4.12""/><templateId root=""2.16.840.1.113883.10.20.24.3.32""/><id root=""db734647-fc99-424c-a864-7e3cda82e703""/><code code=""" & _
-                EncodeText(invention.Code) & """ codeSystem=""" & EncodeText(invention.CodeSystem) & """ codeSystemName=""" & EncodeText(invention.CodeSystemName) & _
-                """ displayName=""" & EncodeText(invention.Description) & """ sdtc:valueSet=""" & EncodeText(invention.ValueSet) & _
-                """/><statusCode code=""completed""/><effectiveTime><low value=""" & CDate(invention.StartDt).ToString("yyyyMMddHHmm") & _
-                """/><high value=""" & CDate(invention.EndDt).ToString("yyyyMMddHHmm") & _
+                EncodeText(intervention.Code) & """ codeSystem=""" & EncodeText(intervention.CodeSystem) & """ codeSystemName=""" & EncodeText(intervention.CodeSystemName) & _
+                """ displayName=""" & EncodeText(intervention.Description) & """ sdtc:valueSet=""" & EncodeText(intervention.ValueSet) & _
+                """/><statusCode code=""completed""/><effectiveTime><low value=""" & CDate(intervention.StartDt).ToString("yyyyMMddHHmm") & _
+                """/><high value=""" & CDate(intervention.EndDt).ToString("yyyyMMddHHmm") & _
                 """/></effectiveTime></act></entry>"
         End If
     End Sub
