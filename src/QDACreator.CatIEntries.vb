@@ -1,6 +1,6 @@
 Partial Public Class QDACreator
 
-#Region "CATEGORY I HEADER"
+#Region "CATEGORY I CLOSING"
 
     ''' <summary>
     ''' Closes structuredBody, component and ClinicalDocument in that order. It must be the final
@@ -439,7 +439,7 @@ Partial Public Class QDACreator
 
 #End Region
 
-#Region "CATEGORY III SECTIONS"
+#Region "CATEGORY I SUBSECTIONS"
 
 #Region "PATIENT CHARACTERISTICS"
 

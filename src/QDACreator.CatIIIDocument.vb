@@ -244,7 +244,7 @@ Partial Public Class QDACreator
 #End Region
 
 
-#Region "Catergory III"
+#Region "Category III"
 
     ''' <summary>
     ''' Builds the whole header and body into doc. StartDt and EndDt give the reporting period, and

@@ -13,7 +13,7 @@ Imports melralin.solutions.globals.swglobals
 
 Partial Public Class QDACreator
 
-#Region "Production Code Highlights"
+#Region "Category III Supplemental Data"
 
     ''' <summary>
     ''' Builds one postal-code supplemental observation. Its aggregate count sits under an inverted
@@ -432,7 +432,7 @@ Partial Public Class QDACreator
 
 #End Region
 
-#Region "Categories 1"
+#Region "Category I"
 
     ''' <summary>
     ''' Writes one report file per patient to the configured folder, zips them, then removes the
